@@ -108,4 +108,34 @@ Public Class Device
         Return list
     End Function
 
+    ''' <summary>
+    ''' Lists the Win32_PnPEntity entries whose ConfigManagerErrorCode is not 0, the devices that
+    ''' Windows reports as not working.
+    ''' </summary>
+    Public Shared Function GetNonWorkingDevices() As List(Of Device)
+
+        Dim objWMI As Object
+        Dim usbdevices As Object
+        Dim usbdevice As Device
+        Dim item
+        Const strComputer = "."
+        objWMI = GetObject("winmgmts:\\" & strComputer & "\root\cimv2")
+        Dim list As New List(Of Device)
+        usbdevices = objWMI.ExecQuery("Select * from Win32_PnPEntity Where ConfigManagerErrorCode <> 0")
+        For Each item In usbdevices
+            usbdevice = New Device
+            With usbdevice
+                .mClassGUID = IIf(IsDBNull(item.ClassGuid), 0, item.ClassGuid)
+                .mDescription = IIf(IsDBNull(item.Description), 0, item.Description)
+                .DeviceID = IIf(IsDBNull(item.DeviceID), 0, item.DeviceID)
+                .Manufacturer = IIf(IsDBNull(item.Manufacturer), 0, item.Manufacturer)
+                .Name = IIf(IsDBNull(item.Name), 0, item.Name)
+                .PNPDeviceID = IIf(IsDBNull(item.PNPDeviceID), 0, item.PNPDeviceID)
+                .Service = IIf(IsDBNull(item.Service), 0, item.Service)
+            End With
+            list.Add(usbdevice)
+        Next
+        Return list
+    End Function
+
 End Class

@@ -1496,11 +1496,11 @@ Friend Class FrmMain
         Select Case code
             Case HIDCommand.ErrorCode.HID_ACK
                 Message &= "Acknoledge."
-            Case HIDCommand.ErrorCode.HID_BAD_ADDRESS
+            Case HIDCommand.ErrorCode.HID_BAD_ADDR
                 Message &= "Bad Address"
-            Case HIDCommand.ErrorCode.HID_INVALID_COMMAND
+            Case HIDCommand.ErrorCode.HID_BAD_CMD_NUM
                 Message &= "Invalid commnad number"
-            Case HIDCommand.ErrorCode.HID_INVALID_DATA_LENGTH
+            Case HIDCommand.ErrorCode.HID_BAD_LENGTH
                 Message &= "Invalid Primitive Length"
             Case HIDCommand.ErrorCode.HID_BUSY
                 Message &= "Busy"
@@ -1510,19 +1510,19 @@ Friend Class FrmMain
                 Message = "No response receive from HID device or answer is invalid!"
             Case HIDCommand.ErrorCode.HID_PC_EXCEPTION
                 Message = "Application has encounter an unknown error"
-            Case HIDCommand.ErrorCode.USB3Error_TooBad
+            Case HIDCommand.ErrorCode.HID_TOO_BAD
                 Message &= "Too Bad"
-            Case HIDCommand.ErrorCode.USB3Error_BadDataRequestLength
+            Case HIDCommand.ErrorCode.HID_BAD_DATA_LENGTH
                 Message &= "Bad Data request Length!"
-            Case HIDCommand.ErrorCode.USB3Error_SPI_CommunicationFailed
+            Case HIDCommand.ErrorCode.HID_SPI_FAIL
                 Message &= "SPI communication has failed!"
-            Case HIDCommand.ErrorCode.USB3Error_I2C_NoAnswer
+            Case HIDCommand.ErrorCode.HID_I2C_NO_ANSWER
                 Message &= "No answer received from target I2C device!"
-            Case HIDCommand.ErrorCode.USB3Error_I2C_CommunicationFailed
+            Case HIDCommand.ErrorCode.HID_I2C_COMM_FAILED
                 Message &= "I2C communication has failed!"
             Case HIDCommand.ErrorCode.HID_NOT_SUPPORTED
                 Message &= "This feature is currently not supported!"
-            Case HIDCommand.ErrorCode.HID_ACCESS_DENIED
+            Case HIDCommand.ErrorCode.HID_REG_ACCES_NOT_SUPPORTED
                 ' AccessType changes only the wording of the access-denied case.
                 If AccessType = RequestType.Read Then
                     Message &= "This register cannot be read!"
@@ -1721,9 +1721,9 @@ Friend Class FrmMain
             Else
                 If Not BootDetected Then
                 End If
-                ' When the device vanishes while connected, the CyUSB list is re-read so the label
-                ' can switch to "Bootloader Mode" or "Device Not Detected".
-                If myDeviceDetected Then RefreshCyUSBDeviceList()
+                ' When the device vanishes, the CyUSB list is re-read so the label can switch to
+                ' "Bootloader Mode" or "Device Not Detected".
+                RefreshCyUSBDeviceList()
                 Timer2.Enabled = False
                 EnableControl(False)
                 enableButton(btnConnect, False)

@@ -459,6 +459,22 @@ Partial Public Class DSAudioGraph
 #Region "Private Methods"
 
     ''' <summary>
+    ''' Returns the first audio input device whose FriendlyName equals FilterName, or Nothing when
+    ''' none matches.
+    ''' </summary>
+    Private Function FindAudioInput(ByVal FilterName As String) As IBaseFilter
+        Dim FilterObj As Object = Nothing
+        Dim filterIid As Guid = GetType(IBaseFilter).GUID
+        For Each device As DsDevice In DsDevice.GetDevicesOfCat(FilterCategory.AudioInputDevice)
+            If device.Name = FilterName Then
+                device.Mon.BindToObject(Nothing, Nothing, filterIid, FilterObj)
+                Return CType(FilterObj, IBaseFilter)
+            End If
+        Next
+        Return Nothing
+    End Function
+
+    ''' <summary>
     ''' Unlike closeinterfaces, this keeps every interface alive. It stops the graph, detaches the
     ''' notify window and unhooks the first output pin of the audio source.
     ''' </summary>

@@ -529,21 +529,21 @@ Friend Class FrmMain
     Public Function GetHMDIRxMapAddress(ByVal map As HIDCommand.HDMIRxMap) As Byte
 
         Select Case (map)
-            Case HIDCommand.HDMIRxMap.HDMI_RX
+            Case HIDCommand.HDMIRxMap.IO
                 Return &H98
-            Case HIDCommand.HDMIRxMap.LUT_BANK
+            Case HIDCommand.HDMIRxMap.CEC
                 Return &H80
-            Case HIDCommand.HDMIRxMap.CHIP_CONTROL
+            Case HIDCommand.HDMIRxMap.INFO
                 Return &H7C
-            Case HIDCommand.HDMIRxMap.INPUT_INFO
+            Case HIDCommand.HDMIRxMap.DPLL
                 Return &H4C
-            Case HIDCommand.HDMIRxMap.AUDIO_EXT_PACKET_0
+            Case HIDCommand.HDMIRxMap.KSV
                 Return &H64
-            Case HIDCommand.HDMIRxMap.AUDIO_EXT_PACKET_1
+            Case HIDCommand.HDMIRxMap.EDID
                 Return &H6C
-            Case HIDCommand.HDMIRxMap.AUDIO_EXT_PACKET_2
+            Case HIDCommand.HDMIRxMap.HDMI
                 Return &H68
-            Case HIDCommand.HDMIRxMap.CHIP_CONTROL2
+            Case HIDCommand.HDMIRxMap.CP
                 Return &H44
             Case Else
                 Throw (New Exception("GetGUISelectedHMDIRxMapAddress: cbxHDMIRxMap as an invalid index!:"))

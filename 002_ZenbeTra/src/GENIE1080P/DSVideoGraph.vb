@@ -462,7 +462,7 @@ Partial Public Class DSVideoGraph
             hr = GraphBuilder.AddFilter(ColorSpaceConverterFilter, "Color Space Converter")
             DsError.ThrowExceptionForHR(hr)
 
-            VideoDevice1 = FindCaptureDevice(FilterName)
+            VideoDevice1 = FindCapDevice(FilterName)
 
             If VideoDevice1 Is Nothing Then
                 System.Diagnostics.Debug.WriteLine("Unable to find device")
@@ -1349,7 +1349,7 @@ Partial Public Class DSVideoGraph
             System.Diagnostics.Debug.WriteLine("Attach the filter graph to the capture graph : " & DsError.GetErrorText(hr))
             DsError.ThrowExceptionForHR(hr)
 
-            VideoDevice1 = FindCaptureDevice(FilterName)
+            VideoDevice1 = FindCapDevice(FilterName)
 
             FilterGraph.AddFilter(VideoDevice1, "Video Capture")
 
