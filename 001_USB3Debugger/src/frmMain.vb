@@ -115,16 +115,23 @@ Friend Class FrmMain
                         ' count. Past 50000 characters, the whole log is cleared before the new
                         ' entry is added.
                         If Len(.Text) > MAXIMUM_NUMBER_OF_LINE Then .Text = ""
+                        ' Each part is formatted once inserted: Mono's RichTextBox ignores a format
+                        ' set at the caret.
+                        Dim Start As Integer = Len(.Text)
                         .SelectionStart = Len(.Text)
+                        .SelectedText = BaseUtility.Time.DisplayComputerTime(True, ":"c) & ": "
+                        .Select(Start, Len(.Text) - Start)
                         .SelectionFont = New Font(.Font.FontFamily, .Font.Size, FontStyle.Bold)
                         ' The timestamp is always bold black, whatever colour the caller passed;
                         ' that colour applies only to the line text.
                         .SelectionColor = Color.Black
-                        .SelectedText = BaseUtility.Time.DisplayComputerTime(True, ":"c) & ": "
+                        Start = Len(.Text)
                         .SelectionStart = Len(.Text)
+                        .SelectedText = Line & ControlChars.CrLf
+                        .Select(Start, Len(.Text) - Start)
                         .SelectionColor = Color
                         .SelectionFont = New Font(.Font.FontFamily, .Font.Size, FontStyle.Regular)
-                        .SelectedText = Line & ControlChars.CrLf
+                        .SelectionStart = Len(.Text)
                         .ScrollToCaret()
                     End With
                 Else

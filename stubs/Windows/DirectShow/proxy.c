@@ -3,9 +3,8 @@
  * come out of a COM call, and Marshal.ReleaseComObject refuses those; a pointer of this proxy is foreign
  * to Mono, so the program gets a COM object. Slot 0 (QueryInterface) wraps its result again (IUnknown
  * always gives the same identity proxy, as COM requires), slots 1 and 2 count references, every other
- * slot jumps to the same slot of the wrapped interface (x86-64). Built into libole32.so with shim.c.
- * Also a native IEnumMoniker over such pointers: Mono hands a COM object put in an array out of a
- * managed IEnumMoniker.Next as a null pointer. */
+ * slot jumps to the same slot of the wrapped interface (x86-64). Built into the shim's libraries with
+ * shim.c. */
 #include <stdint.h>
 #include <stdlib.h>
 #include <string.h>
@@ -110,75 +109,3 @@ void *DsProxyWrap(void *unk)
     return ds_proxy_new(unk, NULL);
 }
 
-/* IEnumMoniker over a fixed list of interface pointers. */
-typedef struct {
-    void **vtbl;
-    volatile long refs;
-    int count;
-    int pos;
-    void **items;
-} DsEnum;
-
-static const unsigned char ds_iid_ienummoniker[16] = {0x02, 0x01, 0, 0, 0, 0, 0, 0, 0xC0, 0, 0, 0, 0, 0, 0, 0x46};
-
-static uint32_t ds_enum_addref(DsEnum *e) { return (uint32_t)__sync_add_and_fetch(&e->refs, 1); }
-static uint32_t ds_enum_release(DsEnum *e)
-{
-    long n = __sync_sub_and_fetch(&e->refs, 1);
-    if (n == 0) {
-        for (int i = 0; i < e->count; i++)
-            ((RefFn)(*(void ***)e->items[i])[2])(e->items[i]);
-        free(e->items);
-        free(e);
-    }
-    return (uint32_t)n;
-}
-static int32_t ds_enum_qi(DsEnum *e, const void *iid, void **ppv)
-{
-    if (memcmp(iid, ds_iid_iunknown, 16) == 0 || memcmp(iid, ds_iid_ienummoniker, 16) == 0) {
-        ds_enum_addref(e);
-        *ppv = e;
-        return 0;
-    }
-    *ppv = NULL;
-    return (int32_t)0x80004002; /* E_NOINTERFACE */
-}
-static int32_t ds_enum_next(DsEnum *e, uint32_t celt, void **rgelt, uint32_t *fetched)
-{
-    uint32_t n = 0;
-    while (n < celt && e->pos < e->count) {
-        void *item = e->items[e->pos++];
-        ((RefFn)(*(void ***)item)[1])(item);
-        rgelt[n++] = item;
-    }
-    if (fetched != NULL)
-        *fetched = n;
-    return n == celt ? 0 : 1;
-}
-static int32_t ds_enum_skip(DsEnum *e, uint32_t celt)
-{
-    e->pos = (int)celt > e->count - e->pos ? e->count : e->pos + (int)celt;
-    return e->pos < e->count ? 0 : 1;
-}
-static int32_t ds_enum_reset(DsEnum *e) { e->pos = 0; return 0; }
-static int32_t ds_enum_clone(DsEnum *e, void **ppenum) { *ppenum = NULL; return (int32_t)0x80004001; /* E_NOTIMPL */ }
-
-static void *ds_enum_vtbl[] = {(void *)ds_enum_qi, (void *)ds_enum_addref, (void *)ds_enum_release,
-                               (void *)ds_enum_next, (void *)ds_enum_skip, (void *)ds_enum_reset,
-                               (void *)ds_enum_clone};
-
-/* A new enumerator (one reference) over count interface pointers, each taken with its own reference. */
-void *DsEnumMonikers(void **items, int count)
-{
-    DsEnum *e = malloc(sizeof(DsEnum));
-    e->vtbl = ds_enum_vtbl;
-    e->refs = 1;
-    e->count = count;
-    e->pos = 0;
-    e->items = malloc(sizeof(void *) * (count > 0 ? count : 1));
-    for (int i = 0; i < count; i++) {
-        e->items[i] = items[i];
-        ((RefFn)(*(void ***)items[i])[1])(items[i]);
-    }
-    return e;
-}
