@@ -12,7 +12,7 @@ Public Module Harness
 #Region "Variables"
     Private ReadOnly Work As New BlockingCollection(Of Action)
     Private UiThread As Thread
-    Private Closer As Timer
+    Private Closer As System.Windows.Forms.Timer
 
     ''' <summary>
     ''' The text of each message box closed during the current test.
@@ -47,7 +47,7 @@ Public Module Harness
         Work.Add(Sub()
                      Try
                          If Closer Is Nothing Then
-                             Closer = New Timer With {.Interval = 100}
+                             Closer = New System.Windows.Forms.Timer With {.Interval = 100}
                              AddHandler Closer.Tick, AddressOf CloseDialogs
                              Closer.Start()
                          End If
@@ -149,6 +149,13 @@ Public Module Harness
     Public Function FieldOf(ByVal target As Object, ByVal name As String) As Object
         Return target.GetType().GetField(name, ALL).GetValue(target)
     End Function
+
+    ''' <summary>
+    ''' Writes a field of the object, whatever its access.
+    ''' </summary>
+    Public Sub SetField(ByVal target As Object, ByVal name As String, ByVal value As Object)
+        target.GetType().GetField(name, ALL).SetValue(target, value)
+    End Sub
 #End Region
 
 End Module
