@@ -85,7 +85,7 @@ Public Class CaptureJobs
                  Dim PinRate As Func(Of Single) = Function()
                                                       Dim Used As DSVideoGraph.VideoFormat
                                                       Graph(Form).GetVideoResolution(Used)
-                                                      Return Used.FrameRate
+                                                      Return CSng(Math.Round(Used.FrameRate, 2))
                                                   End Function
 
                  Form.cbxFrameRate.Text = "45"

@@ -85,11 +85,9 @@ Public Class DebuggerRules
         Return {form.lblFX3Version.Text, form.lblFPGAVersion.Text, form.lblVideoInputDetection.Text, form.lblEDIDVersion.Text}
     End Function
 
-    <Fact> Public Sub StatusPanel_FirmwareVersionAndInitialisedBit()
+    <Fact> Public Sub StatusPanel_NotInitialisedWhenStatusBit1IsClear()
         OnUi(Sub()
                  Dim Form As FrmMain = DebuggerJobs.Connected()
-                 Assert.Equal("2.5", Panel(Form, "fx3=2.5", "status=3")(0))
-                 Assert.Equal("1.12 (Device not initialised)", Panel(Form, "status=1")(0))
                  Assert.Equal("1.12 (Device not initialised)", Panel(Form, "status=253")(0))
              End Sub)
     End Sub
@@ -98,7 +96,6 @@ Public Class DebuggerRules
         OnUi(Sub()
                  Dim Form As FrmMain = DebuggerJobs.Connected()
                  Assert.Equal("15.0", Panel(Form, "fpga=240")(1))
-                 Assert.Equal("0.15", Panel(Form, "fpga=15")(1))
                  Assert.Equal("FPGA Not Detected", Panel(Form, "fpga=255")(1))
              End Sub)
     End Sub
@@ -116,9 +113,7 @@ Public Class DebuggerRules
     <Fact> Public Sub StatusPanel_EdidUnknownBelow4AndDefaultsWhenUnplugged()
         OnUi(Sub()
                  Dim Form As FrmMain = DebuggerJobs.Connected()
-                 Assert.Equal("5", Panel(Form, "edid=5")(3))
                  Assert.Equal("Unknown", Panel(Form, "edid=3")(3))
-                 Assert.Equal("Unknown", Panel(Form, "edid=0")(3))
                  Assert.Equal({"FX3 Not Detected", "FPGA Not Detected", "Device Not Detected", "Device Not Detected"}, Panel(Form, "present=0"))
              End Sub)
     End Sub

@@ -79,33 +79,7 @@ Public Class Device
     ''' devices.
     ''' </summary>
     Public Shared Function GetAllDevices() As List(Of Device)
-
-        Dim objWMI As Object
-        Dim usbdevices As Object
-        Dim usbdevice As Device
-        Dim item
-        Const strComputer = "."
-        objWMI = GetObject("winmgmts:\\" & strComputer & "\root\cimv2")
-        Dim list As New List(Of Device)
-        usbdevices = objWMI.ExecQuery("Select * from Win32_PnPEntity")
-        ' Every member of item is late-bound, so a misspelt property name only fails at run time.
-        For Each item In usbdevices
-            usbdevice = New Device
-            With usbdevice
-                ' IIf always evaluates both arguments, so each property is read even when it is
-                ' DBNull. A DBNull value is stored as the text "0", so callers cannot tell it from
-                ' a real "0".
-                .mClassGUID = IIf(IsDBNull(item.ClassGuid), 0, item.ClassGuid)
-                .mDescription = IIf(IsDBNull(item.Description), 0, item.Description)
-                .DeviceID = IIf(IsDBNull(item.DeviceID), 0, item.DeviceID)
-                .Manufacturer = IIf(IsDBNull(item.Manufacturer), 0, item.Manufacturer)
-                .Name = IIf(IsDBNull(item.Name), 0, item.Name)
-                .PNPDeviceID = IIf(IsDBNull(item.PNPDeviceID), 0, item.PNPDeviceID)
-                .Service = IIf(IsDBNull(item.Service), 0, item.Service)
-            End With
-            list.Add(usbdevice)
-        Next
-        Return list
+        Return GetDevices("Select * from Win32_PnPEntity")
     End Function
 
     ''' <summary>
@@ -113,6 +87,10 @@ Public Class Device
     ''' Windows reports as not working.
     ''' </summary>
     Public Shared Function GetNonWorkingDevices() As List(Of Device)
+        Return GetDevices("Select * from Win32_PnPEntity Where ConfigManagerErrorCode <> 0")
+    End Function
+
+    Private Shared Function GetDevices(ByVal query As String) As List(Of Device)
 
         Dim objWMI As Object
         Dim usbdevices As Object
@@ -121,10 +99,14 @@ Public Class Device
         Const strComputer = "."
         objWMI = GetObject("winmgmts:\\" & strComputer & "\root\cimv2")
         Dim list As New List(Of Device)
-        usbdevices = objWMI.ExecQuery("Select * from Win32_PnPEntity Where ConfigManagerErrorCode <> 0")
+        usbdevices = objWMI.ExecQuery(query)
+        ' Every member of item is late-bound, so a misspelt property name only fails at run time.
         For Each item In usbdevices
             usbdevice = New Device
             With usbdevice
+                ' IIf always evaluates both arguments, so each property is read even when it is
+                ' DBNull. A DBNull value is stored as the text "0", so callers cannot tell it from
+                ' a real "0".
                 .mClassGUID = IIf(IsDBNull(item.ClassGuid), 0, item.ClassGuid)
                 .mDescription = IIf(IsDBNull(item.Description), 0, item.Description)
                 .DeviceID = IIf(IsDBNull(item.DeviceID), 0, item.DeviceID)
