@@ -80,6 +80,12 @@ Public Class DebuggerJobs
                  Assert.Contains("OutputReportByteLength = 65", Log)
                  Assert.True(Form.btnSend.Enabled AndAlso Form.btnReceive.Enabled AndAlso Form.btnGetFX3Register.Enabled AndAlso Form.btnSetFX3Register.Enabled)
                  Assert.True(Form.Timer2.Enabled)
+
+                 ' The result of an API call that FindTheHid logs ends with the system's message.
+                 GetType(FrmMain).Assembly.GetType("USB3Debugger.FileIO").GetMethod("CreateFile", Reflection.BindingFlags.Static Or Reflection.BindingFlags.NonPublic).
+                     Invoke(Nothing, New Object() {"missing", 0, 0, IntPtr.Zero, 3, 0, IntPtr.Zero})
+                 Assert.Equal(vbCrLf & "CreateFile" & vbCrLf & "Result = The system cannot find the file specified." & vbCrLf,
+                              Invoke(FieldOf(Form, "MyDebugging"), "ResultOfAPICall", "CreateFile"))
              End Sub)
     End Sub
 

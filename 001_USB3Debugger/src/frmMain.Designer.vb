@@ -265,9 +265,9 @@ Partial Class FrmMain
         Me.TableLayoutPanel1.ColumnCount = 2
         Me.TableLayoutPanel1.ColumnStyles.Add(New System.Windows.Forms.ColumnStyle(System.Windows.Forms.SizeType.Percent, 50.0!))
         Me.TableLayoutPanel1.ColumnStyles.Add(New System.Windows.Forms.ColumnStyle(System.Windows.Forms.SizeType.Percent, 50.0!))
-        Me.TableLayoutPanel1.Controls.Add(Me.lblDeviceState, 0, 0)
+        Me.TableLayoutPanel1.Controls.Add(Me.lblDeviceState, 1, 0)
         Me.TableLayoutPanel1.Controls.Add(Me.Label3, 0, 0)
-        Me.TableLayoutPanel1.Controls.Add(Me.lblVideoInputDetection, 0, 4)
+        Me.TableLayoutPanel1.Controls.Add(Me.lblVideoInputDetection, 1, 4)
         Me.TableLayoutPanel1.Controls.Add(Me.Label22, 0, 3)
         Me.TableLayoutPanel1.Controls.Add(Me.Label16, 0, 1)
         Me.TableLayoutPanel1.Controls.Add(Me.lblFX3Version, 1, 1)

@@ -260,10 +260,10 @@ Friend Class FrmMain
 
 
         Try
-            ' Controls are disabled and the detected flag is cleared first, so every path that
-            ' finds nothing leaves the form in the disconnected state.
-            EnableControl(False)
-            myDeviceDetected = False
+            ' The stream and handle of an earlier connection are closed, controls are disabled and
+            ' the detected flag is cleared first, so every path that finds nothing leaves the form
+            ' in the disconnected state.
+            CloseCommunications()
 
             ' ***
             ' API function: 'HidD_GetHidGuid
@@ -409,7 +409,8 @@ Friend Class FrmMain
             End If
 
             If myDeviceDetected Then
-                ' Register for notifications about the device.
+                ' Register for notifications about the device, in place of an earlier registration.
+                MyDeviceManagement.StopReceivingDeviceNotifications(deviceNotificationHandle)
                 Result = MyDeviceManagement.RegisterForDeviceNotifications(myDevicePathName, FrmMy.Handle, HidGuid, deviceNotificationHandle)
                 DebugWriteLine("RegisterForDeviceNotifications = " & Result)
 
@@ -417,8 +418,7 @@ Friend Class FrmMain
                 MyHid.Capabilities = MyHid.GetDeviceCapabilities(hidHandle)
 
                 ' Result now holds the registration outcome. The read/write reopen, the FileStream
-                ' and the flush happen only when registration succeeded, while the function still
-                ' returns True for a detected device either way.
+                ' and the flush happen only when registration succeeded.
                 If Result Then
                     AddStringToLog1("MyHid.Capabilities.OutputReportByteLength = " & CStr(MyHid.Capabilities.OutputReportByteLength), Color.Black)
 
@@ -465,6 +465,12 @@ Friend Class FrmMain
                         MyHid.FlushQueue(hidHandle)
                         Timer2.Enabled = True
                     End If
+                End If
+                ' Without a FileStream on its handle no report can be written or read, so the
+                ' device is closed again and the function returns False.
+                If Not hidHandle.IsInvalid AndAlso (fileStreamdevicedata Is Nothing OrElse Not fileStreamdevicedata.CanWrite) Then
+                    CloseCommunications()
+                    Timer2.Enabled = False
                 End If
             Else
                 ' The device wasn't detected.
@@ -1818,7 +1824,7 @@ Friend Class FrmMain
                     ' initialised. For example, a value of 0x01 appends " (Device not
                     ' initialised)" to the version text.
                     If (value And 2) = 0 Then
-                        If firmwareVersion = "" Then
+                        If firmwareVersion = "FX3 Not Detected" Then
                             firmwareVersion = "Device not initialised"
                         Else
                             firmwareVersion &= " (Device not initialised)"
