@@ -168,6 +168,15 @@ Public Class CaptureJobs
                  Form.btnRefresh.PerformClick()
                  Assert.Equal(1, Form.cbxDevice.Items.Count)
                  Assert.Equal({"UYVY 1280x720 (10Hz-30Hz)"}, Texts(Form.cbxCaps))
+
+                 ' Refreshing the capabilities of a running graph releases that graph.
+                 Form.btnPlay.PerformClick()
+                 Pump(500)
+                 Graph(Form).updatecap(Form.cbxDevice.Text)
+                 Assert.False(Graph(Form).isGraphRunning)
+                 Dim First As Bitmap = Screen(Form.pbxCapture)
+                 Pump(300)
+                 Assert.Equal(0, Changed(First, Screen(Form.pbxCapture)))
              End Sub)
     End Sub
 
@@ -184,6 +193,14 @@ Public Class CaptureJobs
                  Form.btnRefreshAudioDevice.PerformClick()
                  Assert.Equal(Count, Form.cbxDeviceAudio.Items.Count)
                  Assert.Empty(Messages)
+
+                 ' A device that another program holds does not run: the error is shown and the
+                 ' buttons stay as they were.
+                 SetBoard("busy=1")
+                 Form.btnPlayAudio.PerformClick()
+                 Assert.True(Form.btnPlayAudio.Enabled)
+                 Assert.False(Form.btnStopAudio.Enabled)
+                 Assert.StartsWith("An unrecoverable error has occurred.", Messages.Single())
              End Sub)
     End Sub
 

@@ -266,6 +266,8 @@ Partial Public Class DSAudioGraph
                         End Try
                         i = i - 1
                     Loop While i > 0 AndAlso captureStarted = False
+                    ' When the last try fails too, its error is shown and the state stays.
+                    DsError.ThrowExceptionForHR(hr)
                     Me.CurrentState = PlayState.Running
                     Debug.WriteLine("The currentstate : " & (CurrentState.ToString))
                 End If
@@ -337,6 +339,7 @@ Partial Public Class DSAudioGraph
                         mainFiltersArray(0, mylistcount) = filter.Name
                         mainFiltersArray(1, mylistcount) = filter.GetPropBagValue("CLSID")
                         mylistcount = mylistcount + 1
+                        filter.Dispose()
                     End If
                 Next
             End If
@@ -440,8 +443,11 @@ Partial Public Class DSAudioGraph
                     End If
                 End If
                 bag = Nothing
-                ' The property bag is released on every pass, whether or not the device matched.
+                ' The property bag and the moniker are released on every pass, whether or not the
+                ' device matched, before Next fetches another.
                 System.Runtime.InteropServices.Marshal.ReleaseComObject(ptrBagObj)
+                System.Runtime.InteropServices.Marshal.ReleaseComObject(captureDeviceMonikers(0))
+                captureDeviceMonikers(0) = Nothing
             End While
             If Not captureDeviceMonikers(0) Is Nothing Then : System.Runtime.InteropServices.Marshal.ReleaseComObject(captureDeviceMonikers(0))
             End If
@@ -495,7 +501,7 @@ Partial Public Class DSAudioGraph
             Me.rot.Dispose()
             Me.rot = Nothing
         End If
-        If (Not Me.AudioSourceFilter Is Nothing) AndAlso (Not Me.FilterGraph Is Nothing) Then
+        If (Not Me.AudioSourceFilter Is Nothing) AndAlso (Not Me.GraphBuilder Is Nothing) Then
             ' We need to have the filter that connect Syrilia pin with the source
             InoInputPin = Nothing
             ' Output direction, no category or media type, index 0: the first output pin of the
@@ -504,7 +510,7 @@ Partial Public Class DSAudioGraph
             hr = Me.CaptureGraphBuilder.FindPin(Me.AudioSourceFilter, PinDirection.Output, Nothing, Nothing, False, 0, InoInputPin)
             Debug.WriteLine("FindPin of Syrilia audio to our graph : " & DsError.GetErrorText(hr))
             DsError.ThrowExceptionForHR(hr)
-            Me.FilterGraph.Disconnect(InoInputPin)
+            Me.GraphBuilder.Disconnect(InoInputPin)
         End If
     End Sub
 
@@ -582,6 +588,7 @@ Partial Public Class DSAudioGraph
                 If Me.CurrentState <> PlayState.Running Then
                     Debug.WriteLine("Start previewing video data")
                     hr = Me.MediaControl.Run()
+                    DsError.ThrowExceptionForHR(hr)
                     Me.CurrentState = PlayState.Running
                 End If
             Else
@@ -616,7 +623,7 @@ Partial Public Class DSAudioGraph
         If m.Msg = Me.WM_GRAPHNOTIFY Then : Me.HandleGraphEvent()
         End If
         If Not Me.VideoWindow Is Nothing Then
-            Me.VideoWindow.NotifyOwnerMessage(m.HWnd, m.Msg, CType(m.WParam.ToInt32(), IntPtr), CType(m.LParam.ToInt32(), IntPtr))
+            Me.VideoWindow.NotifyOwnerMessage(m.HWnd, m.Msg, m.WParam, m.LParam)
         End If
     End Sub
 

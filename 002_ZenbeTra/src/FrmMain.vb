@@ -147,7 +147,7 @@ Friend Class FrmMain
                         DebugWriteLine("A device has been attached.")
                     End If
                     IsGenie1080PPresent()
-                    DSVideoGraph.ListVideoCaptureDevice()
+                    ListVideoCaptureDeviceInCombobox()
                     updatemenu()
                 Case MyDeviceManagement.DBT_DEVICEREMOVECOMPLETE
                     DebugWriteLine("A device has been removed.")
@@ -159,7 +159,7 @@ Friend Class FrmMain
                     End If
                     If Not IsGenie1080PPresent() Then
                     End If
-                    DSVideoGraph.ListVideoCaptureDevice()
+                    ListVideoCaptureDeviceInCombobox()
                     updatemenu()
                 Case MyDeviceManagement.DBT_DEVNODES_CHANGED
                     Console.WriteLine("A device has node changed.")
@@ -807,9 +807,13 @@ Friend Class FrmMain
             osaveFileDialog.Filter = "Bitmap file (*.bmp)|*.bmp"
             osaveFileDialog.FilterIndex = 1
             If osaveFileDialog.ShowDialog <> Windows.Forms.DialogResult.OK Then
+                osaveFileDialog.Dispose()
+                If b IsNot Nothing Then b.Dispose()
                 Exit Sub
             End If
             b.Save(osaveFileDialog.FileName, System.Drawing.Imaging.ImageFormat.Bmp)
+            osaveFileDialog.Dispose()
+            b.Dispose()
         End If
     End Sub
 

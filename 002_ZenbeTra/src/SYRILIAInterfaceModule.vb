@@ -23,7 +23,7 @@ Friend Module SYRILIAInterfaceModule
     Public ReadOnly CLSID_MEdiaType_Video As Guid = New Guid("{73646976-0000-0010-8000-00AA00389B71}")
     Public ReadOnly CLSID_UVC_VIDEO_DEVICE As Guid = New Guid("{fb87a449-50ba-49b3-9b77-f6cdf6f96f72}")
 
-    Public ReadOnly CLSID_AVIDec As Guid = New Guid("{CC58E280-8AA1-11D1-B3F1-00AA003761C5}")
+    Public ReadOnly CLSID_AVIDec As Guid = New Guid("{CF49D4E0-1115-11CE-B03A-0020AF0BA770}")
 
     ' DirectDraw renderer filter
     Public ReadOnly CLSID_DirectDrawRenderer As Guid = New Guid("{70753253-6644-4344-83B4-F12EC43A356C}")

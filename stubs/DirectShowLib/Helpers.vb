@@ -9,6 +9,8 @@ Namespace DirectShowLib
     ''' A device of a filter category, as the system device enumerator lists it.
     ''' </summary>
     Public Class DsDevice
+        Implements IDisposable
+
         Private m_Mon As IMoniker
 
         Public Sub New(ByVal Mon As IMoniker)
@@ -48,6 +50,14 @@ Namespace DirectShowLib
                 End If
             End Try
         End Function
+
+        ''' <summary>
+        ''' Releases the moniker.
+        ''' </summary>
+        Public Sub Dispose() Implements IDisposable.Dispose
+            If m_Mon IsNot Nothing Then Marshal.ReleaseComObject(m_Mon)
+            m_Mon = Nothing
+        End Sub
 
         ''' <summary>
         ''' An empty array when the category has no device.

@@ -29,6 +29,7 @@ Public Class Board
     Public Locked As Boolean = True
     Public Edid As Integer = 4
     Public HdmiReceiver As Boolean = True
+    Public Busy As Boolean
     Public Formats As New List(Of BoardFormat)
 
     ''' <summary>
@@ -85,6 +86,8 @@ Public Class Board
                     Result.Edid = CInt(Val(Value))
                 Case "hdmi"
                     Result.HdmiReceiver = (Val(Value) <> 0)
+                Case "busy"
+                    Result.Busy = (Val(Value) <> 0)
                 Case "format"
                     ' subtype WxH minfps-maxfps
                     Dim Parts() As String = Value.Split(New Char() {" "c}, StringSplitOptions.RemoveEmptyEntries)

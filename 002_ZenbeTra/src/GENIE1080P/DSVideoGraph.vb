@@ -280,7 +280,7 @@ Partial Public Class DSVideoGraph
             Dim GCH As GCHandle = GCHandle.Alloc(snapShotPicByte, System.Runtime.InteropServices.GCHandleType.Pinned)
 
             ' Copy the data from the native buffer into the managed byte array 
-            Dim bufferAddress As Int32 = GCH.AddrOfPinnedObject.ToInt32
+            Dim bufferAddress As IntPtr = GCH.AddrOfPinnedObject
             ' This needs SetBufferSamples(True) from CaptureVideo and at least one frame through
             ' the running graph. The bytes come back as the grabber holds them, with RGB24 rows
             ' bottom-up, and are not reordered.
@@ -323,7 +323,7 @@ Partial Public Class DSVideoGraph
             Dim GCH As GCHandle = GCHandle.Alloc(snapShotPicByte, System.Runtime.InteropServices.GCHandleType.Pinned)
 
             ' Copy the data from the native buffer into the managed byte array 
-            Dim bufferAddress As Int32 = GCH.AddrOfPinnedObject.ToInt32
+            Dim bufferAddress As IntPtr = GCH.AddrOfPinnedObject
             ' The size passed in is taken from VideoInfoHeader, which CaptureVideo last set from
             ' the grabber's connected media type.
             sampGrabber.GetCurrentBuffer(bufferVideoHeader, bufferAddress)
@@ -349,12 +349,12 @@ Partial Public Class DSVideoGraph
             ' 1,920 bytes and the offset is 479 * 1,920 = 919,680 bytes.
             bufferAddress = bufferAddress + (Height - 1) * stride
 
-            ' Create a new .Net Framework bitmap structure. In case you require an aligned bitmap in the Bitmap class, 
-            ' use: Bitmap Image = new Bitmap(New Bitmap(Width, Height, -stride, PixelFormat.Format24bppRgb, intPtr)) 
-            Dim ModifierImage As New Bitmap(Width, Height,
+            ' Create a new .Net Framework bitmap structure. The outer Bitmap copies the pixels, so
+            ' the image no longer points into the array once the GCHandle is released.
+            Dim ModifierImage As New Bitmap(New Bitmap(Width, Height,
                                          -stride,
                                          Imaging.PixelFormat.Format24bppRgb,
-                                         bufferAddress)
+                                         bufferAddress))
             ' Release the GCHandle or the array will be pinned forever. 
             GCH.Free()
             Return ModifierImage
@@ -376,11 +376,12 @@ Partial Public Class DSVideoGraph
     End Sub
 
     ''' <summary>
-    ''' This builds new graph objects just to refresh the capability list and the selection; all
-    ''' errors are swallowed.
+    ''' This releases the current graph and builds new graph objects just to refresh the
+    ''' capability list and the selection; all errors are swallowed.
     ''' </summary>
     Public Sub updatecap(ByVal Filtername As String)
         Try
+            closeinterfaces()
             GetInterfaces()
             _VideoCapabilities = Nothing
             _VideoCapabilities = GetFilterCapabilities(Filtername)
@@ -470,6 +471,10 @@ Partial Public Class DSVideoGraph
                 Return False
             End If
 
+            ' The pin that GetFilterCapabilities kept is released before it is replaced.
+            If Not PinInput Is Nothing Then
+                Marshal.ReleaseComObject(PinInput)
+            End If
             ' Get the filter output pin 
             hr = CaptureGraphBuilder.FindPin(VideoDevice1, _
                                             DirectShowLib.PinDirection.Output, _
@@ -559,6 +564,7 @@ Partial Public Class DSVideoGraph
                         VideoInfoHeader = CType(Marshal.PtrToStructure(capsMediaType.formatPtr, GetType(VideoInfoHeader)), VideoInfoHeader)
                     End If
                     Marshal.DestroyStructure(ptrToVideoStreamConfigCaps, GetType(VideoStreamConfigCaps))
+                    Marshal.FreeHGlobal(ptrToVideoStreamConfigCaps)
                     Marshal.DestroyStructure(capsMediaType.formatPtr, GetType(VideoInfoHeader))
                     DsUtils.FreeAMMediaType(capsMediaType)
                     capsMediaType = Nothing
@@ -901,6 +907,7 @@ Partial Public Class DSVideoGraph
                 ' Set the framerate, and video size 
                 VideoInfoHeader = DirectCast(System.Runtime.InteropServices.Marshal.PtrToStructure(formatMediaType.formatPtr, GetType(DirectShowLib.VideoInfoHeader)), DirectShowLib.VideoInfoHeader)
                 Runtime.InteropServices.Marshal.DestroyStructure(ptrToVideoStreamConfigCaps, GetType(VideoStreamConfigCaps))
+                Runtime.InteropServices.Marshal.FreeHGlobal(ptrToVideoStreamConfigCaps)
                 Runtime.InteropServices.Marshal.DestroyStructure(formatMediaType.formatPtr, GetType(VideoInfoHeader))
                 DsUtils.FreeAMMediaType(formatMediaType)
                 formatMediaType = Nothing
@@ -1095,6 +1102,7 @@ Partial Public Class DSVideoGraph
                         JVideoClass = JVideoClass + 1
                     End If
                     Marshal.DestroyStructure(ptrToVideoStreamConfigCaps, GetType(VideoStreamConfigCaps))
+                    Marshal.FreeHGlobal(ptrToVideoStreamConfigCaps)
                     Marshal.DestroyStructure(capsMediaType.formatPtr, GetType(VideoInfoHeader))
                     DsUtils.FreeAMMediaType(capsMediaType)
                     capsMediaType = Nothing
@@ -1111,6 +1119,11 @@ Partial Public Class DSVideoGraph
         Catch e As Exception
             Windows.Forms.MessageBox.Show("An unrecoverable error has occurred." & "With error : " & e.ToString)
             Return Nothing
+        Finally
+            ' Only the capture pin is kept, in PinInput; the device reference is released.
+            If Not VideoDevice1 Is Nothing Then
+                Marshal.ReleaseComObject(VideoDevice1)
+            End If
         End Try
 
     End Function
@@ -1177,6 +1190,10 @@ Partial Public Class DSVideoGraph
             If Not ConfigStreamCaps1 Is Nothing Then
                 Marshal.ReleaseComObject(ConfigStreamCaps1)
                 ConfigStreamCaps1 = Nothing
+            End If
+            If Not VideoDevice1 Is Nothing Then
+                Marshal.ReleaseComObject(VideoDevice1)
+                VideoDevice1 = Nothing
             End If
         End Try
     End Function
@@ -1351,7 +1368,7 @@ Partial Public Class DSVideoGraph
 
             VideoDevice1 = FindCapDevice(FilterName)
 
-            FilterGraph.AddFilter(VideoDevice1, "Video Capture")
+            hr = FilterGraph.AddFilter(VideoDevice1, "Video Capture")
 
             System.Diagnostics.Debug.WriteLine("Add capture filter to our graph : " & DsError.GetErrorText(hr))
             DsError.ThrowExceptionForHR(hr)
@@ -1408,7 +1425,8 @@ Partial Public Class DSVideoGraph
 
         Catch e As Exception
             Windows.Forms.MessageBox.Show("An unrecoverable error has occurred." & "With error : " & e.ToString)
-
+            ' A writer that could not be configured is not handed on; the recorder build fails.
+            Throw
         Finally
             ' Only the sink interface is released; the writer filter is returned to the caller.
             Marshal.ReleaseComObject(writerSink)
@@ -1435,7 +1453,7 @@ Partial Public Class DSVideoGraph
                     Dim bSuccessfullyRun As Boolean = False
                     Dim attempts As Integer = 10
                     ' Run is tried up to 10 times, and each failure is only logged before the next
-                    ' try.
+                    ' try. When the last try fails too, its error is shown and the state stays.
                     Do
                         Try
                             ' Start previewing video data
@@ -1449,6 +1467,7 @@ Partial Public Class DSVideoGraph
                         End Try
                         attempts = attempts - 1
                     Loop While ((attempts > 0) AndAlso (Not bSuccessfullyRun))
+                    DsError.ThrowExceptionForHR(hr)
 
                     ' Remember current state
                     CurrentState = PlayState.Running
@@ -1477,8 +1496,11 @@ Partial Public Class DSVideoGraph
         Try
             If (play) Then
                 ' Record and Play share one state, so the preview state changes when a recording
-                ' starts or stops.
-                If (CurrentState <> PlayState.Running) Then
+                ' starts or stops. Starting looks at the recorder graph's own state, so a running
+                ' preview does not keep the recording from starting.
+                Dim RecorderState As Integer
+                MediaControlRecorder.GetState(0, RecorderState)
+                If (RecorderState <> PlayState.Running) Then
 
                     ' Start recording video data'
                     hr = MediaControlRecorder.Run()
@@ -1834,8 +1856,11 @@ Partial Public Class DSVideoGraph
 
                 End If
                 propBagCur = Nothing
-                ' The property bag is released on every pass, found or not.
+                ' The property bag and the moniker are released on every pass, found or not,
+                ' before Next fetches another.
                 Marshal.ReleaseComObject(objCur)
+                Marshal.ReleaseComObject(mArray(0))
+                mArray(0) = Nothing
             End While
 #End Region
 
@@ -1932,7 +1957,10 @@ Partial Public Class DSVideoGraph
             rot.Dispose()
             rot = Nothing
         End If
-        FilterGraph.Disconnect(PinInput)
+        ' The capture pin is connected in the preview graph.
+        If Not (GraphBuilder Is Nothing) Then
+            GraphBuilder.Disconnect(PinInput)
+        End If
     End Sub
 
     ''' <summary>
@@ -2242,6 +2270,7 @@ Partial Public Class DSVideoGraph
                 ' Start previewing video data
                 System.Diagnostics.Debug.WriteLine("Start previewing video data")
                 hr = MediaControl.Run()
+                DsError.ThrowExceptionForHR(hr)
 
                 ' Remember current state
                 CurrentState = PlayState.Running
@@ -2305,7 +2334,7 @@ Partial Public Class DSVideoGraph
             If Not (VideoWindow Is Nothing) Then
                 ' NotifyOwnerMessage lets the video window react to owner messages such as display
                 ' or palette changes; errors are ignored.
-                VideoWindow.NotifyOwnerMessage(m.HWnd, m.Msg, CType(m.WParam.ToInt32, IntPtr), CType(m.LParam.ToInt32, IntPtr))
+                VideoWindow.NotifyOwnerMessage(m.HWnd, m.Msg, m.WParam, m.LParam)
             End If
         Catch
         End Try

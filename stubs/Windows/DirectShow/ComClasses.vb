@@ -8,10 +8,6 @@ Public Class ComClasses
     Public Shared ReadOnly CLSID_Renderer As New Guid("FC580330-A3AA-11D0-81FE-00AA006B832E")
     Public Shared ReadOnly CLSID_RendererVMR9 As New Guid("608D0225-3B7B-4C75-AE8D-9B5703DD6FC6")
     Public Shared ReadOnly CLSID_SYRILIAFilterAnalyzer As New Guid("AF321E8C-BCE7-47CC-9F12-8D9B6E0D8C42")
-    ''' <summary>
-    ''' The class that ZenbeTra creates as its AVI decompressor by Type.GetTypeFromCLSID.
-    ''' </summary>
-    Public Shared ReadOnly CLSID_AVIDecompressor As New Guid("CC58E280-8AA1-11D1-B3F1-00AA003761C5")
 
     ''' <summary>
     ''' A new object of the class, or Nothing for a class that is not registered (Mono aborts when
@@ -21,7 +17,7 @@ Public Class ComClasses
         If clsid = GetType(FilterGraph).GUID Then Return New GraphManager
         If clsid = GetType(CaptureGraphBuilder2).GUID Then Return New CaptureBuilder
         If clsid = GetType(CreateDevEnum).GUID Then Return New DeviceEnumerator
-        If clsid = GetType(AVIDec).GUID OrElse clsid = CLSID_AVIDecompressor Then Return New PassThroughFilter("AVI Decompressor")
+        If clsid = GetType(AVIDec).GUID Then Return New PassThroughFilter("AVI Decompressor")
         If clsid = GetType(Colour).GUID Then Return New PassThroughFilter("Color Space Converter")
         If clsid = GetType(AudioRender).GUID Then Return New AudioRendererFilter
         If clsid = CLSID_Renderer OrElse clsid = CLSID_RendererVMR9 Then Return New VideoRendererFilter

@@ -18,6 +18,7 @@ Public Class GraphManager
     Public Const VFW_E_NOT_CONNECTED As Integer = &H80040209
     Public Const VFW_E_CANNOT_CONNECT As Integer = &H80040217
     Public Const VFW_E_NOT_FOUND As Integer = &H80040216
+    Public Const HRESULT_ERROR_BUSY As Integer = &H800700AA
     Public Const EC_STATE_CHANGE As Integer = &H32
 
     Public Filters As New List(Of StreamFilter)
@@ -134,6 +135,10 @@ Public Class GraphManager
 #Region " IMediaControl "
     Public Function Run() As Integer Implements IMediaControl.Run
         If State = 2 Then Return 0
+        Dim Current As Board = Board.Current()
+        For Each Filter As StreamFilter In Filters
+            If TypeOf Filter Is SourceFilter AndAlso Current IsNot Nothing AndAlso Current.Busy Then Return HRESULT_ERROR_BUSY
+        Next
         Clock = Stopwatch.StartNew()
         For Each Filter As StreamFilter In Filters.ToArray()
             Filter.Run(Clock)
