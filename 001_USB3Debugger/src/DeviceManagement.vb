@@ -1,16 +1,6 @@
 Imports System.Runtime.InteropServices
 
 ''' <summary>
-''' The window messages that frmMain's WndProc handles, with DeviceManagement's values.
-''' </summary>
-Friend Enum DialogWindowsMessages
-    WmDevicechange = DeviceManagement.WM_DEVICECHANGE
-    DbtDeviceArrival = DeviceManagement.DBT_DEVICEARRIVAL
-    DbtDeviceRemoveComplete = DeviceManagement.DBT_DEVICEREMOVECOMPLETE
-    DbtDevNodesChanged = DeviceManagement.DBT_DEVNODES_CHANGED
-End Enum
-
-''' <summary>
 ''' Finds devices of a device interface class (setupapi.dll) and asks for their arrival and
 ''' removal messages (user32.dll).
 ''' </summary>

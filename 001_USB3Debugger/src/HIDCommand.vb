@@ -1,7 +1,7 @@
 Public Class HIDCommand
 #Region "Device macros"
     ''' <summary>
-    ''' ParseDeviceAnswer checks this same limit with a literal 12.
+    ''' The highest error code that a device answer may carry.
     ''' </summary>
     Public Const MAXIMUM_FX3_ERROR_CODE As Byte = 12
 
@@ -50,7 +50,7 @@ Public Class HIDCommand
         VersionMinor = 1
         SPIType = 2
         FPGAVersion = 3
-        REG_Reserved = 4
+        GeneralRegister = 4
         REG_WIDTH_MSB = 5
         REG_WIDTH_LSB = 6
         REG_HEIGHT_MSB = 7
@@ -126,7 +126,7 @@ Public Class HIDCommand
         'Error code
         If Answer(3) = 0 Then
             ' Do not exit here to allow data
-        ElseIf Answer(3) > 12 Then
+        ElseIf Answer(3) > MAXIMUM_FX3_ERROR_CODE Then
             Return HIDCommand.ErrorCode.HID_NO_RESPONSE_OR_INVALID
         Else
             Return CType(Answer(3), HIDCommand.ErrorCode)

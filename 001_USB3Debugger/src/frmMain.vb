@@ -204,12 +204,12 @@ Friend Class FrmMain
             Select Case True
                 ' Select Case True takes the first case whose test is true. The three WParam
                 ' values are distinct, so the order of the cases does not matter.
-                Case m.WParam.ToInt32 = DialogWindowsMessages.DbtDeviceArrival ' 0x8000
+                Case m.WParam.ToInt32 = DeviceManagement.DBT_DEVICEARRIVAL ' 0x8000
                     DebugWriteLine("A device has been attached.")
                     If MyDeviceManagement.DeviceNameMatch(m, myDevicePathName) Then _
                     AddStringToLog1("My device attached.", Color.Black)
                     IsSYRILIAPresent() 'reset the Windows Device list
-                Case m.WParam.ToInt32 = DialogWindowsMessages.DbtDeviceRemoveComplete ' 0x8004
+                Case m.WParam.ToInt32 = DeviceManagement.DBT_DEVICEREMOVECOMPLETE ' 0x8004
 
                     ' If WParam contains DBT_DEVICEREMOVECOMPLETE, 
                     ' a device has been removed.
@@ -229,7 +229,7 @@ Friend Class FrmMain
                     End If
 
 
-                Case m.WParam.ToInt32 = DialogWindowsMessages.DbtDevNodesChanged ' 7
+                Case m.WParam.ToInt32 = DeviceManagement.DBT_DEVNODES_CHANGED ' 7
 
                     ' If WParam contains DBT_DEVNODES_CHANGED, 
                     ' a device has been attached or removed.
@@ -1109,7 +1109,7 @@ Friend Class FrmMain
             Select Case m.Msg
                 ' Device-change messages are handled here first and are still passed to the base
                 ' WndProc afterwards, so default processing is kept.
-                Case DialogWindowsMessages.WmDevicechange
+                Case DeviceManagement.WM_DEVICECHANGE
 
                     ' Call OnDeviceChange to handle the WM_DEVICECHANGE message.
 
@@ -1607,14 +1607,14 @@ Friend Class FrmMain
         Try
             frameRate = 0
             Dim Value As Byte
-            Dim Code As HIDCommand.ErrorCode = GetFX3Register(9, Value)
+            Dim Code As HIDCommand.ErrorCode = GetFX3Register(HIDCommand.FX3Register.REG_FRAME_RATE_MSB, Value)
             If Code = HIDCommand.ErrorCode.HID_ACK Then
                 frameRate = CUShort(Value) << 8
             Else
                 Return False
             End If
 
-            Code = GetFX3Register(10, Value)
+            Code = GetFX3Register(HIDCommand.FX3Register.REG_FRAME_RATE_LSB, Value)
             If Code = HIDCommand.ErrorCode.HID_ACK Then
                 frameRate += CUShort(Value)
                 Return True
@@ -1807,9 +1807,9 @@ Friend Class FrmMain
             Dim Code As HIDCommand.ErrorCode = HIDCommand.ErrorCode.HID_NO_RESPONSE_OR_INVALID
             'process the firmware version check
             If isDevicePresent() Then
-                Code = GetFX3Register(0, major)
+                Code = GetFX3Register(HIDCommand.FX3Register.VersionMajor, major)
                 If Code = HIDCommand.ErrorCode.HID_ACK Then
-                    Code = GetFX3Register(1, minor)
+                    Code = GetFX3Register(HIDCommand.FX3Register.VersionMinor, minor)
                     If Code = HIDCommand.ErrorCode.HID_ACK Then
                         ' The version is shown as decimal "major.minor", so registers 0 and 1
                         ' reading 1 and 12 give "1.12".
@@ -1818,7 +1818,7 @@ Friend Class FrmMain
                         fx3VersionFailed = True
                     End If
                 End If
-                Code = GetFX3Register(4, value)
+                Code = GetFX3Register(HIDCommand.FX3Register.GeneralRegister, value)
                 If Code = HIDCommand.ErrorCode.HID_ACK Then
                     ' When bit 1 of register 4 (mask 2) is clear, the device is shown as not
                     ' initialised. For example, a value of 0x01 appends " (Device not
@@ -1842,7 +1842,7 @@ Friend Class FrmMain
 
             Code = HIDCommand.ErrorCode.HID_NO_RESPONSE_OR_INVALID
             firmwareVersion = "FPGA Not Detected"
-            Code = GetFX3Register(3, value)
+            Code = GetFX3Register(HIDCommand.FX3Register.FPGAVersion, value)
             ' A value of 255 is treated as no FPGA. Any other value is split into its high and low
             ' nibbles, so 0x23 shows as "2.3".
             If Code = HIDCommand.ErrorCode.HID_ACK AndAlso Not (value = 255) Then
@@ -1882,7 +1882,7 @@ Friend Class FrmMain
 
             firmwareVersion = "Device Not Detected"
             If isDevicePresent() Then
-                Code = GetFX3Register(12, value)
+                Code = GetFX3Register(HIDCommand.FX3Register.EDID_VERSION, value)
                 If Code = HIDCommand.ErrorCode.HID_ACK Then
                     ' Register 12 values below 4 are shown as "Unknown" rather than as a version
                     ' number.
@@ -1919,33 +1919,33 @@ Friend Class FrmMain
             VideoInput.ActivesPixel = 0
             VideoInput.Locked = 0
             Dim value As Byte
-            Dim Code As HIDCommand.ErrorCode = GetFX3Register(5, value)
+            Dim Code As HIDCommand.ErrorCode = GetFX3Register(HIDCommand.FX3Register.REG_WIDTH_MSB, value)
             If Code = HIDCommand.ErrorCode.HID_ACK Then
                 VideoInput.ActivesPixel = CUShort(value) << 8
             Else
                 Return Code
             End If
-            Code = GetFX3Register(6, value)
+            Code = GetFX3Register(HIDCommand.FX3Register.REG_WIDTH_LSB, value)
             If Code = HIDCommand.ErrorCode.HID_ACK Then
                 VideoInput.ActivesPixel = VideoInput.ActivesPixel + value
             Else
                 Return Code
             End If
 
-            Code = GetFX3Register(7, value)
+            Code = GetFX3Register(HIDCommand.FX3Register.REG_HEIGHT_MSB, value)
             If Code = HIDCommand.ErrorCode.HID_ACK Then
                 VideoInput.ActiveLinesF0 = CUShort(value) << 8
             Else
                 Return Code
             End If
-            Code = GetFX3Register(8, value)
+            Code = GetFX3Register(HIDCommand.FX3Register.REG_HEIGHT_LSB, value)
             If Code = HIDCommand.ErrorCode.HID_ACK Then
                 VideoInput.ActiveLinesF0 = VideoInput.ActiveLinesF0 + value
             Else
                 Return Code
             End If
 
-            Code = GetFX3Register(11, value)
+            Code = GetFX3Register(HIDCommand.FX3Register.REG_VIDEO_GENERAL, value)
             If Code = HIDCommand.ErrorCode.HID_ACK Then
                 If ((value And &H1) <> 0) Then
                     VideoInput.Locked = 1

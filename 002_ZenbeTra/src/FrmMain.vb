@@ -139,7 +139,7 @@ Friend Class FrmMain
         Try
             ' WParam carries the device-change event type.
             Select Case m.WParam.ToInt32()
-                Case MyDeviceManagement.DBT_DEVICEARRIVAL
+                Case DeviceManagement.DBT_DEVICEARRIVAL
                     DebugWriteLine("A device has been attached.")
                     If (MyDeviceManagement.DeviceNameMatch(m, myDevicePathName)) Then
                         DebugWriteLine("My device attached.")
@@ -149,7 +149,7 @@ Friend Class FrmMain
                     IsGenie1080PPresent()
                     ListVideoCaptureDeviceInCombobox()
                     updatemenu()
-                Case MyDeviceManagement.DBT_DEVICEREMOVECOMPLETE
+                Case DeviceManagement.DBT_DEVICEREMOVECOMPLETE
                     DebugWriteLine("A device has been removed.")
                     If (MyDeviceManagement.DeviceNameMatch(m, myDevicePathName)) Then
                         DebugWriteLine("My device removed.")
@@ -161,7 +161,7 @@ Friend Class FrmMain
                     End If
                     ListVideoCaptureDeviceInCombobox()
                     updatemenu()
-                Case MyDeviceManagement.DBT_DEVNODES_CHANGED
+                Case DeviceManagement.DBT_DEVNODES_CHANGED
                     Console.WriteLine("A device has node changed.")
             End Select
         Catch ex As Exception
@@ -429,7 +429,7 @@ Friend Class FrmMain
 
     Protected Overrides Sub WndProc(ByRef m As System.Windows.Forms.Message)
         Try
-            If m.Msg = MyDeviceManagement.WM_DEVICECHANGE Then
+            If m.Msg = DeviceManagement.WM_DEVICECHANGE Then
                 ' WParam contains information about the type of event that occured.
                 OnDeviceChange(m)
             End If
