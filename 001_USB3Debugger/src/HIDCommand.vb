@@ -133,12 +133,12 @@ Public Class HIDCommand
         End If
 
         'return data here
-        Dim Temp As Integer = Answer(2) - 1
+        Dim DataLength As Integer = Answer(2) - 1
         ' Answer(2) is at least 1 here. For example, a count of 3 gives 2 data bytes copied from
         ' index 4. With no data, ReturnAnswerData is left as it was passed.
-        If Temp Then
-            ReDim ReturnAnswerData(Temp - 1)
-            Array.Copy(Answer, 4, ReturnAnswerData, 0, Temp)
+        If DataLength Then
+            ReDim ReturnAnswerData(DataLength - 1)
+            Array.Copy(Answer, 4, ReturnAnswerData, 0, DataLength)
         End If
 
         ' Only an error code of 0 reaches this line, so this is HID_ACK.

@@ -831,12 +831,10 @@ Friend Class FrmMain
     End Sub
 
     Private Sub usbDevices_DeviceRemoved(ByVal Sender As System.Object, ByVal e As System.EventArgs)
-        Dim usbEvent As USBEventArgs = CType(e, USBEventArgs)
         RefreshCyUSBDeviceList()
     End Sub
 
     Private Sub usbDevices_DeviceAdded(ByVal Sender As System.Object, ByVal e As System.EventArgs)
-        Dim usbEvent As USBEventArgs = CType(e, USBEventArgs)
         RefreshCyUSBDeviceList()
     End Sub
 
@@ -1633,27 +1631,26 @@ Friend Class FrmMain
     Private Sub btnSetFX3Register_Click(ByVal sender As Object, ByVal e As EventArgs) _
         Handles btnSetFX3Register.Click
         Try
-            Dim StrResult As String = ""
-            Dim StrResult1 As String = ""
-            Dim regValue As Double = 0
+            Dim RegisterText As String = ""
+            Dim ValueText As String = ""
             Dim Register As Byte = 0
             Dim RegisterValue As Byte = 0
 
-            If Not ValidateHexStringisByte(txtFX3Register.Text, StrResult) Then
+            If Not ValidateHexStringisByte(txtFX3Register.Text, RegisterText) Then
                 MsgBox(
                     "Error The register must be a valid hexadecimal string from 0x00 to 0xFF")
                 Return
             End If
 
             ' The text was validated as 0x00 to 0xFF just above, so CByte cannot overflow here.
-            Register = CByte("&H" & StrResult)
-            If Not ValidateHexStringisByte(txtFX3RegisterValue.Text, StrResult1) Then
+            Register = CByte("&H" & RegisterText)
+            If Not ValidateHexStringisByte(txtFX3RegisterValue.Text, ValueText) Then
                 MsgBox(
                     "Error The register must be a valid hexadecimal string from 0x00 to 0xFF")
                 Return
             End If
 
-            RegisterValue = CByte("&H" & StrResult1)
+            RegisterValue = CByte("&H" & ValueText)
 
             Dim Code As HIDCommand.ErrorCode = SetFX3Register(Register, RegisterValue)
 
@@ -1672,17 +1669,17 @@ Friend Class FrmMain
         Handles btnGetFX3Register.Click
         Try
             txtFX3RegisterValue.Text = ""
-            Dim StrResult As String = ""
+            Dim RegisterText As String = ""
             Dim regValue As Byte = 0
             Dim Register As Byte = 0
 
-            If Not ValidateHexStringisByte(txtFX3Register.Text, StrResult) Then
+            If Not ValidateHexStringisByte(txtFX3Register.Text, RegisterText) Then
                 MsgBox(
                     "Error The register must be a valid hexadecimal string from 0x00 to 0xFF")
                 Return
             End If
 
-            Register = CByte("&H" & StrResult)
+            Register = CByte("&H" & RegisterText)
             Dim Code As HIDCommand.ErrorCode = GetFX3Register(Register, regValue)
 
             If Code = HIDCommand.ErrorCode.HID_ACK Then
@@ -1705,7 +1702,7 @@ Friend Class FrmMain
 
         ' The previous flag values are captured before being cleared so the Finally can restore
         ' them. The empty Catch keeps an exception from escaping the tick handler.
-        Dim LogEnableD As Boolean = EnableDebugConsoleWrite
+        Dim PreviousDebugConsoleWrite As Boolean = EnableDebugConsoleWrite
         Dim PreviousHIDEnableLog As Boolean = False
         Try
             'disable the logging for evry tick timer.
@@ -1744,7 +1741,7 @@ Friend Class FrmMain
             End If
         Catch
         Finally
-            EnableDebugConsoleWrite = LogEnableD
+            EnableDebugConsoleWrite = PreviousDebugConsoleWrite
             If MyHid IsNot Nothing Then MyHid.EnableLog = PreviousHIDEnableLog
         End Try
     End Sub
@@ -1782,8 +1779,8 @@ Friend Class FrmMain
     ''' value, except where a busy answer keeps the label unchanged.
     ''' </summary>
     Private Sub Timer2_Tick(ByVal sender As Object, ByVal e As EventArgs) Handles Timer2.Tick
-        Dim LogEnable As Boolean = EnableLog
-        Dim LogEnableD As Boolean = EnableDebugConsoleWrite
+        Dim PreviousEnableLog As Boolean = EnableLog
+        Dim PreviousDebugConsoleWrite As Boolean = EnableDebugConsoleWrite
         Dim PreviousHIDEnableLog As Boolean = False
         Try
             If MyHid IsNot Nothing Then
@@ -1793,12 +1790,9 @@ Friend Class FrmMain
 
             Dim major As Byte = 0
             Dim minor As Byte = 0
-            Dim firmwareVersion As String = "FX3 Not Detected"
+            Dim statusText As String = "FX3 Not Detected"
             Dim value As Byte = 0
             Dim VideoProperties As HIDCommand.VideoFormat
-            Dim fx3VersionFailed As Boolean
-            Dim videoInputFailed As Boolean
-            Dim edidVersionFailed As Boolean
             ' Turning EnableLog off suppresses every terminal entry produced by the register reads
             ' during this poll. The Finally restores all three flags even when a read throws.
             EnableLog = False
@@ -1813,9 +1807,7 @@ Friend Class FrmMain
                     If Code = HIDCommand.ErrorCode.HID_ACK Then
                         ' The version is shown as decimal "major.minor", so registers 0 and 1
                         ' reading 1 and 12 give "1.12".
-                        firmwareVersion = String.Format("{0}.{1}", major, minor)
-                    Else
-                        fx3VersionFailed = True
+                        statusText = String.Format("{0}.{1}", major, minor)
                     End If
                 End If
                 Code = GetFX3Register(HIDCommand.FX3Register.GeneralRegister, value)
@@ -1824,10 +1816,10 @@ Friend Class FrmMain
                     ' initialised. For example, a value of 0x01 appends " (Device not
                     ' initialised)" to the version text.
                     If (value And 2) = 0 Then
-                        If firmwareVersion = "FX3 Not Detected" Then
-                            firmwareVersion = "Device not initialised"
+                        If statusText = "FX3 Not Detected" Then
+                            statusText = "Device not initialised"
                         Else
-                            firmwareVersion &= " (Device not initialised)"
+                            statusText &= " (Device not initialised)"
                         End If
                     End If
                 End If
@@ -1837,34 +1829,31 @@ Friend Class FrmMain
                 ' Code holds the result of the last read above (register 4), or the initial
                 ' no-response value when the device is absent. Only a busy answer on that read
                 ' keeps the previous label text.
-                lblFX3Version.Text = firmwareVersion
+                lblFX3Version.Text = statusText
             End If
 
-            Code = HIDCommand.ErrorCode.HID_NO_RESPONSE_OR_INVALID
-            firmwareVersion = "FPGA Not Detected"
+            statusText = "FPGA Not Detected"
             Code = GetFX3Register(HIDCommand.FX3Register.FPGAVersion, value)
             ' A value of 255 is treated as no FPGA. Any other value is split into its high and low
             ' nibbles, so 0x23 shows as "2.3".
             If Code = HIDCommand.ErrorCode.HID_ACK AndAlso Not (value = 255) Then
-                firmwareVersion = String.Format("{0}.{1}", (value And &HF0) >> 4, (value And &HF))
+                statusText = String.Format("{0}.{1}", (value And &HF0) >> 4, (value And &HF))
             End If
-            lblFPGAVersion.Text = firmwareVersion
+            lblFPGAVersion.Text = statusText
 
-            firmwareVersion = "Device Not Detected"
+            statusText = "Device Not Detected"
             If isDevicePresent() Then
                 Code = GetVideoInputFX3(VideoProperties)
                 If Code = HIDCommand.ErrorCode.HID_ACK Then
                     If VideoProperties.Locked <> 0 Then
-                        firmwareVersion = String.Format("{0}x{1}", VideoProperties.ActivesPixel, VideoProperties.ActiveLinesF0)
+                        statusText = String.Format("{0}x{1}", VideoProperties.ActivesPixel, VideoProperties.ActiveLinesF0)
                     Else
-                        firmwareVersion = "No Input"
+                        statusText = "No Input"
                     End If
                 ElseIf Code = HIDCommand.ErrorCode.HID_NOT_SUPPORTED Then
                     ' HID_NOT_SUPPORTED is reported as a missing HDMI receiver; any other non-ACK
                     ' code leaves the default text.
-                    firmwareVersion = "HDMI Receiver not Detected!"
-                Else
-                    videoInputFailed = True
+                    statusText = "HDMI Receiver not Detected!"
                 End If
             End If
             ' if HID_BUSY => FX3 program application busy, we cannot read the register no change in the data to be processed.
@@ -1875,32 +1864,30 @@ Friend Class FrmMain
                 If VideoProperties.Locked <> 0 AndAlso GetFrameRateFX3(FrameRate) AndAlso FrameRate > 0 Then 'make sure we dont get frame rate from an uninitalized device.
                     ' The "#.##" format drops trailing zeros and uses the current culture's
                     ' decimal separator, so 6000 shows as "@60" and 2997 as "@29.97".
-                    firmwareVersion &= String.Format("@{0:#.##}", (CDbl(FrameRate) / 100))
+                    statusText &= String.Format("@{0:#.##}", (CDbl(FrameRate) / 100))
                 End If
-                lblVideoInputDetection.Text = firmwareVersion
+                lblVideoInputDetection.Text = statusText
             End If
 
-            firmwareVersion = "Device Not Detected"
+            statusText = "Device Not Detected"
             If isDevicePresent() Then
                 Code = GetFX3Register(HIDCommand.FX3Register.EDID_VERSION, value)
                 If Code = HIDCommand.ErrorCode.HID_ACK Then
                     ' Register 12 values below 4 are shown as "Unknown" rather than as a version
                     ' number.
                     If value >= 4 Then
-                        firmwareVersion = String.Format("{0}", value)
+                        statusText = String.Format("{0}", value)
                     Else
-                        firmwareVersion = "Unknown"
+                        statusText = "Unknown"
                     End If
-                Else
-                    edidVersionFailed = True
                 End If
             End If
-            lblEDIDVersion.Text = firmwareVersion
+            lblEDIDVersion.Text = statusText
 
         Catch
         Finally
-            EnableLog = LogEnable
-            EnableDebugConsoleWrite = LogEnableD
+            EnableLog = PreviousEnableLog
+            EnableDebugConsoleWrite = PreviousDebugConsoleWrite
             If MyHid IsNot Nothing Then MyHid.EnableLog = PreviousHIDEnableLog
 
         End Try
@@ -1989,7 +1976,7 @@ Friend Class FrmMain
 
     Public Sub ResetFX3()
         Try
-            Dim tunout As ULong
+            Dim deadline As ULong
             Dim found As Boolean
             ' The returned code is ignored, because the device reboots on this write and may not
             ' answer.
@@ -1998,11 +1985,11 @@ Friend Class FrmMain
             BaseUtility.Time.Wait(2000)
             'the device need to reboot make sure card an be found.
 
-            tunout = BaseUtility.Time.GetTickCount() + 10000
+            deadline = BaseUtility.Time.GetTickCount() + 10000
             found = False
             ' After the fixed wait, presence is polled every 50 until the tick count passes the
             ' deadline set 10000 ahead. Only then is the reboot reported as failed.
-            Do While Not found AndAlso BaseUtility.Time.GetTickCount() < tunout
+            Do While Not found AndAlso BaseUtility.Time.GetTickCount() < deadline
                 found = isDevicePresent() 'reboot succes
 
                 BaseUtility.Time.Wait(50)

@@ -30,10 +30,6 @@ Public Class CyUSBDevice
     Inherits USBDevice
 End Class
 
-Public Class USBEventArgs
-    Inherits EventArgs
-End Class
-
 ''' <summary>
 ''' The present devices of the class that CyConst.SetClassGuid set. Create it on the UI thread: it
 ''' re-reads the devices on each WM_DEVICECHANGE arrival or removal and raises DeviceAttached or
@@ -132,10 +128,10 @@ Public Class USBDeviceList
         Dim previous As List(Of USBDevice) = Items
         Items = Enumerate()
         For Each device As USBDevice In previous
-            If Not Items.Exists(Function(d) d.Path = device.Path) Then RaiseEvent DeviceRemoved(Me, New USBEventArgs)
+            If Not Items.Exists(Function(d) d.Path = device.Path) Then RaiseEvent DeviceRemoved(Me, EventArgs.Empty)
         Next
         For Each device As USBDevice In Items
-            If Not previous.Exists(Function(d) d.Path = device.Path) Then RaiseEvent DeviceAttached(Me, New USBEventArgs)
+            If Not previous.Exists(Function(d) d.Path = device.Path) Then RaiseEvent DeviceAttached(Me, EventArgs.Empty)
         Next
     End Sub
 
