@@ -257,7 +257,7 @@ Public NotInheritable Class HidClassDriver
         Select Case register
             Case 0 : value = CByte(current.FirmwareMajor And &HFF)
             Case 1 : value = CByte(current.FirmwareMinor And &HFF)
-            Case 2 : value = SpiType
+            Case REG_SPI_TYPE : value = SpiType
             Case 3 : value = CByte(current.Fpga And &HFF)
             Case 4 : value = CByte(current.Status And &HFF)
             Case 5 : value = CByte((current.Width >> 8) And &HFF)

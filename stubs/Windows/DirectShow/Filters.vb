@@ -155,7 +155,7 @@ Public Class AnalyzerFilter
 
     Public Function GetProperty(ByRef pValue As Long) As Integer Implements ISourcePropertiesSyrilia.GetProperty
         pValue = 0
-        Return &H80004001
+        Return GraphManager.E_NOTIMPL
     End Function
 
     Public Function GetFrameRate(ByRef pFrameRate As Long) As Integer Implements ISourcePropertiesSyrilia.GetFrameRate
@@ -334,7 +334,7 @@ Public Class CapturePin
     ''' Takes a VideoInfo type of one of the formats, at a rate inside its range.
     ''' </summary>
     Public Function SetFormat(ByVal pmt As AMMediaType) As Integer Implements IAMStreamConfig.SetFormat
-        If pmt Is Nothing OrElse pmt.formatPtr = IntPtr.Zero Then Return &H80004003
+        If pmt Is Nothing OrElse pmt.formatPtr = IntPtr.Zero Then Return GraphManager.E_POINTER
         Dim Header As VideoInfoHeader = CType(Marshal.PtrToStructure(pmt.formatPtr, GetType(VideoInfoHeader)), VideoInfoHeader)
         For Each Format As BoardFormat In Formats
             If VideoFormats.SubTypeGuid(Format.SubType) = pmt.subType AndAlso Format.Width = Header.BmiHeader.Width AndAlso Format.Height = Math.Abs(Header.BmiHeader.Height) Then
