@@ -530,21 +530,21 @@ Friend Class FrmMain
 
         Select Case (map)
             Case HIDCommand.HDMIRxMap.IO
-                Return &H98
+                Return HIDCommand.AVD7612_I2C_ADDRESS_IO
             Case HIDCommand.HDMIRxMap.CEC
-                Return &H80
+                Return HIDCommand.AVD7612_I2C_ADDRESS_CEC
             Case HIDCommand.HDMIRxMap.INFO
-                Return &H7C
+                Return HIDCommand.AVD7612_I2C_ADDRESS_INFO
             Case HIDCommand.HDMIRxMap.DPLL
-                Return &H4C
+                Return HIDCommand.AVD7612_I2C_ADDRESS_DPLL
             Case HIDCommand.HDMIRxMap.KSV
-                Return &H64
+                Return HIDCommand.AVD7612_I2C_ADDRESS_KSV
             Case HIDCommand.HDMIRxMap.EDID
-                Return &H6C
+                Return HIDCommand.AVD7612_I2C_ADDRESS_EDID
             Case HIDCommand.HDMIRxMap.HDMI
-                Return &H68
+                Return HIDCommand.AVD7612_I2C_ADDRESS_HDMI
             Case HIDCommand.HDMIRxMap.CP
-                Return &H44
+                Return HIDCommand.AVD7612_I2C_ADDRESS_CP
             Case Else
                 Throw (New Exception("GetGUISelectedHMDIRxMapAddress: cbxHDMIRxMap as an invalid index!:"))
         End Select

@@ -176,11 +176,11 @@ Public Class HIDCommand
     End Property
 
     ' _record specific spi eeprom locations for each device eeprom SPI
-    Public ReadOnly FX3FirmwareInM25P40 As New SPIEPROMLocation(0, M25P40_FX3_LAST_PAGE, M25P40_FX3_FIRST_SECTOR, M25P40_FX3_LAST_SECTOR, M25P40_FX3_SIZE, M25P40_FX3_START_ADDRESS, SPILocationDesc.FX3)
+    Public ReadOnly FX3FirmwareInM25P40 As New SPIEPROMLocation(M25P40_FX3_FIRST_PAGE, M25P40_FX3_LAST_PAGE, M25P40_FX3_FIRST_SECTOR, M25P40_FX3_LAST_SECTOR, M25P40_FX3_SIZE, M25P40_FX3_START_ADDRESS, SPILocationDesc.FX3)
     Public ReadOnly FPGABitStreamInM25P40 As New SPIEPROMLocation(M25P40_FPGA_FIRST_PAGE, M25P40_FPGA_LAST_PAGE, M25P40_FPGA_FIRST_SECTOR, M25P40_FPGA_LAST_SECTOR, M25P40_FPGA_SIZE, M25P40_FPGA_START_ADDRESS, SPILocationDesc.FPGA)
     Public ReadOnly EDIDInM25P40 As New SPIEPROMLocation(M25P40_EDID_FIRST_PAGE, M25P40_EDID_LAST_PAGE, M25P40_EDID_FIRST_SECTOR, M25P40_EDID_LAST_SECTOR, M25P40_EDID_SIZE, M25P40_EDID_START_ADDRESS, SPILocationDesc.EDID)
 
-    Public ReadOnly FX3FirmwareInM25P80 As New SPIEPROMLocation(0, M25P80_FX3_LAST_PAGE, M25P80_FX3_FIRST_SECTOR, M25P80_FX3_LAST_SECTOR, M25P80_FX3_SIZE, M25P80_FX3_START_ADDRESS, SPILocationDesc.FX3)
+    Public ReadOnly FX3FirmwareInM25P80 As New SPIEPROMLocation(M25P80_FX3_FIRST_PAGE, M25P80_FX3_LAST_PAGE, M25P80_FX3_FIRST_SECTOR, M25P80_FX3_LAST_SECTOR, M25P80_FX3_SIZE, M25P80_FX3_START_ADDRESS, SPILocationDesc.FX3)
     Public ReadOnly FPGABitStreamInM25P80 As New SPIEPROMLocation(M25P80_FPGA_FIRST_PAGE, M25P80_FPGA_LAST_PAGE, M25P80_FPGA_FIRST_SECTOR, M25P80_FPGA_LAST_SECTOR, M25P80_FPGA_SIZE, M25P80_FPGA_START_ADDRESS, SPILocationDesc.FPGA)
     Public ReadOnly EDIDInM25P80 As New SPIEPROMLocation(M25P80_EDID_FIRST_PAGE, M25P80_EDID_LAST_PAGE, M25P80_EDID_FIRST_SECTOR, M25P80_EDID_LAST_SECTOR, M25P80_EDID_SIZE, M25P80_EDID_START_ADDRESS, SPILocationDesc.EDID)
 
@@ -291,7 +291,6 @@ Public Class HIDCommand
     End Function
 
     Public Function BuildI2CWrite(ByVal I2CAddress As Byte, ByVal Register As Byte, ByVal Data() As Byte) As Byte()
-        Me._Primitive = New Byte(1 + 1 + 1 + 1 + 1 + 60 - 1) {}
         Dim _lendata As Integer = Data.Length
 
         Me._Primitive = New Byte(_lendata + 5 - 1) {}
@@ -378,7 +377,7 @@ Public Class HIDCommand
         Private _FirstAddressActive As ULong = 0
         Private _LocationStartAddress As ULong = 0
 
-        Public Property Dextination() As SPILocationDesc
+        Public Property Destination() As SPILocationDesc
             Get
                 Return DestinationValue
             End Get
@@ -451,7 +450,6 @@ Public Class HIDCommand
     End Function
 
     Public Function BuildWriteSPIEEPROMFX3(ByVal Address As ULong, ByVal Data() As Byte) As Byte()
-        Me._Primitive = New Byte(1 + 1 + 1 + 1 + 1 + 60 - 1) {}
         Dim _Lendata As Integer = Data.Length
 
         Me._Primitive = New Byte(_Lendata + 7 - 1) {}
@@ -516,7 +514,7 @@ Public Class HIDCommand
     Public Function BuildReadFPGA(ByVal control As Byte, ByVal Register As Byte, ByVal Len As Byte) As Byte()
         Me._Primitive = New Byte(1 + 1 + 1 + 1 + 1 + 1 - 1) {}
 
-        If Len > 58 Then Len = 58
+        If Len > MAXIMUM_FPGA_READ_SIZE Then Len = MAXIMUM_FPGA_READ_SIZE
 
         control = control Or &H1
         Me._Primitive(0) = MessageId ' Message Id
@@ -529,11 +527,10 @@ Public Class HIDCommand
         Return Me._Primitive
     End Function
     Public Function BuildWriteFPGA(ByVal control As Byte, ByVal Register As Byte, ByVal Data() As Byte) As Byte()
-        Me._Primitive = New Byte(1 + 1 + 1 + 1 + 1 + 60 - 1) {}
         Dim _Lendata As Integer = Data.Length
 
-        If _Lendata > 59 Then
-            _Lendata = 59
+        If _Lendata > MAXIMUM_FPGA_WRITE_SIZE Then
+            _Lendata = MAXIMUM_FPGA_WRITE_SIZE
         End If
 
 
