@@ -15,8 +15,7 @@ Partial Public Class DSAudioGraph
     ''' 0x8000 is 32768, the start of the application-defined message range, so WM_GRAPHNOTIFY is
     ''' 32769. SetNotifyWindow posts it and Notify compares against it.
     ''' </summary>
-    Dim D As Integer = Convert.ToInt32("0X8000", 16)
-    Public WM_GRAPHNOTIFY As Integer = D + 1
+    Public WM_GRAPHNOTIFY As Integer = &H8000 + 1
     ''' <summary>
     ''' Starting at Stopped lets the first Play(True) go ahead.
     ''' </summary>
@@ -398,7 +397,7 @@ Partial Public Class DSAudioGraph
             Dim devenum As IEnumMoniker = Nothing
             Dim dev As ICreateDevEnum
             Dim captureDeviceMonikers(0) As IMoniker
-            Dim gotget As Boolean = False
+            Dim found As Boolean = False
             Dim FilterObj As Object = Nothing
             Dim bag As DirectShowLib.IPropertyBag
             ' Create the System device enumerator
@@ -415,7 +414,7 @@ Partial Public Class DSAudioGraph
             If devenum Is Nothing Then
                 Throw New ApplicationException("No video capture device was detected." & vbCrLf & vbCrLf & "This sample requires a video capture device, such as a USB WebCam," & vbCrLf & "to be installed and working properly.  The sample will now close.")
             End If
-            While (devenum.Next(captureDeviceMonikers.Length, captureDeviceMonikers, IntPtr.Zero) = 0) And (gotget = False)
+            While (devenum.Next(captureDeviceMonikers.Length, captureDeviceMonikers, IntPtr.Zero) = 0) And (found = False)
                 ' Did we get it?
                 Dim filterIid As Guid = GetType(IBaseFilter).GUID
                 Dim ptrBagObj As Object = Nothing
@@ -426,7 +425,6 @@ Partial Public Class DSAudioGraph
                 bag = CType(ptrBagObj, IPropertyBag)
                 If Not (bag Is Nothing) Then
                     Dim curName As Object = ""
-                    Dim LongName As String = ""
                     hr = bag.Read("FriendlyName", curName, Nothing)
                     If hr <> 0 Then : Debug.WriteLine("Error in getting filter name : " & DsError.GetErrorText(hr))
                     End If
@@ -435,10 +433,10 @@ Partial Public Class DSAudioGraph
                             captureDeviceMonikers(0).BindToObject(Nothing, Nothing, filterIid, FilterObj)
                             ' If binding fails the search goes on, so a later device with the same
                             ' name can still be returned.
-                            gotget = True
+                            found = True
                         Catch ex As System.Exception
                             Debug.WriteLine("Error in BindToObject : " & DsError.GetErrorText(hr))
-                            gotget = False
+                            found = False
                         End Try
                     End If
                 End If

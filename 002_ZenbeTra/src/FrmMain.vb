@@ -177,7 +177,7 @@ Friend Class FrmMain
     ''' <value></value>
     ''' <remarks></remarks>
     Private Function isDevicePresent() As Boolean
-        Dim myBoolean As Boolean
+        Dim deviceFound As Boolean
         Dim DeviceClass_GUID As System.Guid
         Dim devicePathName(127) As String
         Dim mySafeHandle As Microsoft.Win32.SafeHandles.SafeFileHandle = Nothing
@@ -189,10 +189,10 @@ Friend Class FrmMain
             DebugWriteLine(MyDebugging.ResultOfAPICall("GetHidGuid"))
             DebugWriteLine("  GUID for system HIDs: " & DeviceClass_GUID.ToString())
             'FindDeviceFromGUID: Obtain a list of all detected USB HID that are present
-            myBoolean = MyDeviceManagement.FindDeviceFromGuid( _
+            deviceFound = MyDeviceManagement.FindDeviceFromGuid( _
                 DeviceClass_GUID, _
                 devicePathName)
-            If myBoolean = True Then
+            If deviceFound = True Then
                 ' Find the index of the desired device among the detected devices.
                 index = 0
                 Do
@@ -343,7 +343,6 @@ Friend Class FrmMain
     Private Sub GetInputReportData(ByVal ar As IAsyncResult)
 
         Try
-            Dim ByteCount As Integer
             Dim Buffer As Byte() = Nothing
             Dim stringToLog As String
             Buffer = CType(ar.AsyncState, Byte())
@@ -574,7 +573,6 @@ Friend Class FrmMain
         Try
             Dim lMonikerList(,) As String
             lMonikerList = DSVideoGraph.ListVideoCaptureDevice()
-            Dim resultDevice As Integer = 0
 
             cbxDevice.Items.Clear()
             ' Row 0 of each column is the device name shown in the combo.
@@ -584,7 +582,7 @@ Friend Class FrmMain
             If cbxDevice.Items.Count > 0 Then
                 ' Setting SelectedIndex raises cbxDevice_SelectedIndexChanged, which rebuilds the
                 ' capabilities for that device.
-                cbxDevice.SelectedIndex = resultDevice
+                cbxDevice.SelectedIndex = 0
             Else
             End If
         Catch
@@ -800,7 +798,7 @@ Friend Class FrmMain
         If Not graph1 Is Nothing Then
             ' The picture is taken before the save dialog opens, so it holds the frame at the time
             ' of the request.
-            b = graph1.TakeAPicture3()
+            b = graph1.TakeAPicture()
             Dim osaveFileDialog As New SaveFileDialog
             osaveFileDialog.FileName = "Snapshot.bmp"
             osaveFileDialog.Title = "Save Image as..."
@@ -863,7 +861,7 @@ Friend Class FrmMain
 
     Private Sub updatemenu()
         ' This stays 0 when no cap matches graph1.SelectedCap, so the first entry gets selected.
-        Dim Selctedid As Integer = 0
+        Dim SelectedId As Integer = 0
         Try
             Dim id As Integer
 
@@ -877,7 +875,7 @@ Friend Class FrmMain
                     ' three format strings together.
                     id = cbxCaps.Items.Add(String.Format("{0} {1}x{2} ({3}Hz-{4}Hz)", Cap.subTypeName, Cap.Width, Cap.Height, Cap.MinFrameRate, Cap.MaxFrameRate))
                     If (graph1.SelectedCap IsNot Nothing AndAlso graph1.SelectedCap.Compare(Cap)) Then
-                        Selctedid = id
+                        SelectedId = id
                     End If
                 Next
             End If
@@ -889,7 +887,7 @@ Friend Class FrmMain
         If cbxCaps.Items.Count <> 0 Then
             ' After the Clear, setting SelectedIndex raises cbxCaps_SelectedIndexChanged, which
             ' applies the cap and refills the frame-rate list.
-            cbxCaps.SelectedIndex = Selctedid
+            cbxCaps.SelectedIndex = SelectedId
         Else
 
         End If

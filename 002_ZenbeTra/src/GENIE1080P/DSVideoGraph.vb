@@ -100,8 +100,7 @@ Partial Public Class DSVideoGraph
     ''' 0x8000 + 1 gives WM_GRAPHNOTIFY = 32769. The host must compare incoming messages with this
     ''' same field, and it must not change after GetInterfaces has registered it.
     ''' </summary>
-    Private D As Integer = Convert.ToInt32("0X8000", 16)
-    Public WM_GRAPHNOTIFY As Integer = D + 1
+    Public WM_GRAPHNOTIFY As Integer = &H8000 + 1
     Private UseAnalyzerFilterValue As Boolean = False
     Private _CurrentState As DSVideoGraph.PlayState = PlayState.Stopped
     Private _VideoCapabilities As VideoCapabilitiesDef()
@@ -119,8 +118,8 @@ Partial Public Class DSVideoGraph
     Protected AViDecFlt As DirectShowLib.IBaseFilter = Nothing
     Protected Renderer As DirectShowLib.IBaseFilter = Nothing
     Protected RendererIQualProp As DirectShowLib.IQualProp = Nothing
-    Protected RendererDirectDraw As DirectShowLib.IBaseFilter = Nothing
-    Protected RendererIQualProDirectDraw As DirectShowLib.IQualProp = Nothing
+    Protected RendererVMR9 As DirectShowLib.IBaseFilter = Nothing
+    Protected RendererIQualPropVMR9 As DirectShowLib.IQualProp = Nothing
     Protected baseSYRILIAFlt As DirectShowLib.IBaseFilter = Nothing
     Private SyriliaAnalyzer As ISourcePropertiesSyrilia = Nothing
     Protected videoRendererFilter As DirectShowLib.IBaseFilter = Nothing
@@ -203,7 +202,7 @@ Partial Public Class DSVideoGraph
             ' The test must match the renderer choice in CaptureVideo, so the statistics come from
             ' the renderer that is actually in the graph.
             If _SelectedCap.subType = DirectShowLib.MediaSubType.NV12 Or _SelectedCap.subType = DirectShowLib.MediaSubType.YV12 Or _SelectedCap.subType = DirectShowLib.MediaSubType.I420 Then
-                CurrentQualProp = RendererIQualProDirectDraw
+                CurrentQualProp = RendererIQualPropVMR9
             Else
                 CurrentQualProp = RendererIQualProp
             End If
@@ -300,7 +299,7 @@ Partial Public Class DSVideoGraph
     ''' </summary>
     ''' <returns>The snapshot</returns>
     ''' <remarks></remarks>
-    Public Function TakeAPicture3() As Bitmap
+    Public Function TakeAPicture() As Bitmap
         If _OutputType = WindowType.PictureBox Then
 
             'create a picture
@@ -518,7 +517,6 @@ Partial Public Class DSVideoGraph
                     Dim ptrToVideoStreamConfigCaps As IntPtr = Marshal.AllocHGlobal(Marshal.SizeOf(vscc))
                     Dim capsMediaType As DirectShowLib.AMMediaType = Nothing
                     Dim capsVideoInfoHeader As DirectShowLib.VideoInfoHeader = Nothing
-                    Dim obj As Object = vscc
                     hr = ConfigStreamCaps.GetStreamCaps(iFormat, capsMediaType, ptrToVideoStreamConfigCaps)
                     System.Diagnostics.Debug.WriteLine("GetNumberOfCapabilities return an error : " & DsError.GetErrorText(hr))
                     DsError.ThrowExceptionForHR(hr)
@@ -596,7 +594,7 @@ Partial Public Class DSVideoGraph
                 ' the older renderer. GetRenderStatistics picks its IQualProp with the same test,
                 ' so both lists must stay the same.
                 If _SelectedCap.subType = DirectShowLib.MediaSubType.NV12 Or _SelectedCap.subType = DirectShowLib.MediaSubType.YV12 Or _SelectedCap.subType = DirectShowLib.MediaSubType.I420 Then
-                    hr = GraphBuilder.AddFilter(RendererDirectDraw, "DirectDraw Renderer")
+                    hr = GraphBuilder.AddFilter(RendererVMR9, "DirectDraw Renderer")
                     System.Diagnostics.Debug.WriteLine("AddFilter renderer to our graph : " & DsError.GetErrorText(hr))
                     DsError.ThrowExceptionForHR(hr)
                 Else
@@ -673,18 +671,18 @@ Partial Public Class DSVideoGraph
                                                          )
                         System.Diagnostics.Debug.WriteLine("FindPin of Syrilia analyser to our graph : " & DsError.GetErrorText(hr))
                         DsError.ThrowExceptionForHR(hr)
-                        Dim OutputPinRendererDirectDraw As IPin = Nothing
-                        hr = CaptureGraphBuilder.FindPin(RendererDirectDraw, _
+                        Dim InputPinRendererVMR9 As IPin = Nothing
+                        hr = CaptureGraphBuilder.FindPin(RendererVMR9, _
                                                          DirectShowLib.PinDirection.Input, _
                                                          Nothing, _
                                                          Nothing, _
                                                          False, _
                                                          0, _
-                                                         OutputPinRendererDirectDraw _
+                                                         InputPinRendererVMR9 _
                                                          )
                         System.Diagnostics.Debug.WriteLine("FindPin of Syrilia analyser to our graph : " & DsError.GetErrorText(hr))
                         DsError.ThrowExceptionForHR(hr)
-                        hr = GraphBuilder.Connect(OutputPinIngenieAnalyzer, OutputPinRendererDirectDraw)
+                        hr = GraphBuilder.Connect(OutputPinIngenieAnalyzer, InputPinRendererVMR9)
                         System.Diagnostics.Debug.WriteLine("Connect to Syrilia Analyzer to our graph : " & DsError.GetErrorText(hr))
                         DsError.ThrowExceptionForHR(hr)
                         hr = GraphBuilder.Render(PinInput)
@@ -698,18 +696,18 @@ Partial Public Class DSVideoGraph
                     ' Without the analyzer, the planar subtypes connect the capture pin straight
                     ' to the VMR-9 input.
                     If _SelectedCap.subType = DirectShowLib.MediaSubType.NV12 Or _SelectedCap.subType = DirectShowLib.MediaSubType.YV12 Or _SelectedCap.subType = DirectShowLib.MediaSubType.I420 Then
-                        Dim OutputPinRendererDirectDraw As IPin = Nothing
-                        hr = CaptureGraphBuilder.FindPin(RendererDirectDraw, _
+                        Dim InputPinRendererVMR9 As IPin = Nothing
+                        hr = CaptureGraphBuilder.FindPin(RendererVMR9, _
                                                          DirectShowLib.PinDirection.Input, _
                                                          Nothing, _
                                                          Nothing, _
                                                          False, _
                                                          0, _
-                                                         OutputPinRendererDirectDraw _
+                                                         InputPinRendererVMR9 _
                                                          )
                         System.Diagnostics.Debug.WriteLine("FindPin of Syrilia analyser to our graph : " & DsError.GetErrorText(hr))
                         DsError.ThrowExceptionForHR(hr)
-                        hr = GraphBuilder.Connect(PinInput, OutputPinRendererDirectDraw)
+                        hr = GraphBuilder.Connect(PinInput, InputPinRendererVMR9)
                         System.Diagnostics.Debug.WriteLine("Connect to Syrilia Analyzer to our graph : " & DsError.GetErrorText(hr))
                         DsError.ThrowExceptionForHR(hr)
 
@@ -768,7 +766,7 @@ Partial Public Class DSVideoGraph
                     DsError.ThrowExceptionForHR(hr)
                 End If
                 If _SelectedCap.subType = DirectShowLib.MediaSubType.NV12 Or _SelectedCap.subType = DirectShowLib.MediaSubType.YV12 Or _SelectedCap.subType = DirectShowLib.MediaSubType.I420 Then
-                    hr = GraphBuilder.AddFilter(RendererDirectDraw, "DirectDraw Renderer")
+                    hr = GraphBuilder.AddFilter(RendererVMR9, "DirectDraw Renderer")
                     System.Diagnostics.Debug.WriteLine("AddFilter renderer to our graph : " & DsError.GetErrorText(hr))
                     DsError.ThrowExceptionForHR(hr)
                 Else
@@ -839,18 +837,18 @@ Partial Public Class DSVideoGraph
                                                          )
                         System.Diagnostics.Debug.WriteLine("FindPin of Syrilia analyser to our graph : " & DsError.GetErrorText(hr))
                         DsError.ThrowExceptionForHR(hr)
-                        Dim OutputPinRendererDirectDraw As IPin = Nothing
-                        hr = CaptureGraphBuilder.FindPin(RendererDirectDraw, _
+                        Dim InputPinRendererVMR9 As IPin = Nothing
+                        hr = CaptureGraphBuilder.FindPin(RendererVMR9, _
                                                          DirectShowLib.PinDirection.Input, _
                                                          Nothing, _
                                                          Nothing, _
                                                          False, _
                                                          0, _
-                                                         OutputPinRendererDirectDraw _
+                                                         InputPinRendererVMR9 _
                                                          )
                         System.Diagnostics.Debug.WriteLine("FindPin of Syrilia analyser to our graph : " & DsError.GetErrorText(hr))
                         DsError.ThrowExceptionForHR(hr)
-                        hr = GraphBuilder.Connect(OutputPinIngenieAnalyzer, OutputPinRendererDirectDraw)
+                        hr = GraphBuilder.Connect(OutputPinIngenieAnalyzer, InputPinRendererVMR9)
                         System.Diagnostics.Debug.WriteLine("Connect to Syrilia Analyzer to our graph : " & DsError.GetErrorText(hr))
                         DsError.ThrowExceptionForHR(hr)
                         hr = GraphBuilder.Render(PinInput)
@@ -860,18 +858,18 @@ Partial Public Class DSVideoGraph
                     End If
                 Else
                     If _SelectedCap.subType = DirectShowLib.MediaSubType.NV12 Or _SelectedCap.subType = DirectShowLib.MediaSubType.YV12 Or _SelectedCap.subType = DirectShowLib.MediaSubType.I420 Then
-                        Dim OutputPinRendererDirectDraw As IPin = Nothing
-                        hr = CaptureGraphBuilder.FindPin(RendererDirectDraw, _
+                        Dim InputPinRendererVMR9 As IPin = Nothing
+                        hr = CaptureGraphBuilder.FindPin(RendererVMR9, _
                                                          DirectShowLib.PinDirection.Input, _
                                                          Nothing, _
                                                          Nothing, _
                                                          False, _
                                                          0, _
-                                                         OutputPinRendererDirectDraw _
+                                                         InputPinRendererVMR9 _
                                                          )
                         System.Diagnostics.Debug.WriteLine("FindPin of Syrilia analyser to our graph : " & DsError.GetErrorText(hr))
                         DsError.ThrowExceptionForHR(hr)
-                        hr = GraphBuilder.Connect(PinInput, OutputPinRendererDirectDraw)
+                        hr = GraphBuilder.Connect(PinInput, InputPinRendererVMR9)
                         System.Diagnostics.Debug.WriteLine("Connect to Syrilia Analyzer to our graph : " & DsError.GetErrorText(hr))
                         DsError.ThrowExceptionForHR(hr)
 
@@ -894,8 +892,6 @@ Partial Public Class DSVideoGraph
                 Dim vscc As New VideoStreamConfigCaps
                 Dim ptrToVideoStreamConfigCaps As IntPtr = Marshal.AllocHGlobal(Marshal.SizeOf(vscc))
                 Dim formatMediaType As DirectShowLib.AMMediaType = Nothing
-                Dim videoInfoHeader1 As DirectShowLib.VideoInfoHeader = Nothing
-                Dim obj As Object = vscc
                 hr = ConfigStreamCaps.GetFormat(formatMediaType)
                 System.Diagnostics.Debug.WriteLine("GetNumberOfCapabilities return an error : " & DsError.GetErrorText(hr))
                 DsError.ThrowExceptionForHR(hr)
@@ -911,7 +907,6 @@ Partial Public Class DSVideoGraph
                 Runtime.InteropServices.Marshal.DestroyStructure(formatMediaType.formatPtr, GetType(VideoInfoHeader))
                 DsUtils.FreeAMMediaType(formatMediaType)
                 formatMediaType = Nothing
-                videoInfoHeader1 = Nothing
                 vscc = Nothing
             End If
 
@@ -930,7 +925,6 @@ Partial Public Class DSVideoGraph
     Public Function GetFormat() As VideoCapabilitiesDef
         Dim hr As Integer = 0
         Dim videoClassCapability As VideoCapabilitiesDef = Nothing
-        Dim capabilitesCount As Integer = 0
         Try
             ' Needs both the source filter and the capture pin; otherwise it returns Nothing
             ' without querying.
@@ -1038,7 +1032,6 @@ Partial Public Class DSVideoGraph
                     Dim ptrToVideoStreamConfigCaps As IntPtr = Marshal.AllocHGlobal(Marshal.SizeOf(vscc))
                     Dim capsMediaType As DirectShowLib.AMMediaType = Nothing
                     Dim capsVideoInfoHeader As DirectShowLib.VideoInfoHeader = Nothing
-                    Dim obj As Object = vscc
                     hr = ConfigStreamCaps.GetStreamCaps(iFormat, capsMediaType, ptrToVideoStreamConfigCaps)
                     System.Diagnostics.Debug.WriteLine("GetNumberOfCapabilities return an error : " & DsError.GetErrorText(hr))
                     DsError.ThrowExceptionForHR(hr)
@@ -1209,8 +1202,6 @@ Partial Public Class DSVideoGraph
         Try
             Dim FrameRate As Long = 0
 
-            Dim TempWidth As Long = 0
-
             PixelFormat.FrameRate = 0
             PixelFormat.Height = 0
             PixelFormat.Width = 0
@@ -1313,9 +1304,6 @@ Partial Public Class DSVideoGraph
 
 
         Try
-            Dim TempWidth As Long = 0
-            Dim TempHeight As Long = 0
-
             PixelFormat.FrameRate = 0
             PixelFormat.Height = 0
             PixelFormat.Width = 0
@@ -1749,15 +1737,15 @@ Partial Public Class DSVideoGraph
         End Try
 
         'new renderer YV12=>RGB24 and NV12=>RGB24 using shader 3.0 
-        Dim TVideoRendererDirectDraw As Type = Nothing
-        Dim AVideoRendererDirectDrawfltObj As Object = Nothing
+        Dim TVideoRendererVMR9 As Type = Nothing
+        Dim AVideoRendererVMR9fltObj As Object = Nothing
         Try
-            TVideoRendererDirectDraw = Type.GetTypeFromCLSID(CLSID_RendererVMR9)
-            AVideoRendererDirectDrawfltObj = Activator.CreateInstance(TVideoRendererDirectDraw)
-            RendererIQualProDirectDraw = DirectCast(AVideoRendererDirectDrawfltObj, IQualProp)
-            RendererDirectDraw = DirectCast(AVideoRendererDirectDrawfltObj, IBaseFilter)
+            TVideoRendererVMR9 = Type.GetTypeFromCLSID(CLSID_RendererVMR9)
+            AVideoRendererVMR9fltObj = Activator.CreateInstance(TVideoRendererVMR9)
+            RendererIQualPropVMR9 = DirectCast(AVideoRendererVMR9fltObj, IQualProp)
+            RendererVMR9 = DirectCast(AVideoRendererVMR9fltObj, IBaseFilter)
         Catch e As Exception
-            System.Diagnostics.Debug.WriteLine("Does not find the old video renderer!")
+            System.Diagnostics.Debug.WriteLine("Does not find the VMR-9 renderer!")
         End Try
 
         ' PictureBox mode needs CapturePictureBox set before this call; the constructor that takes
@@ -1820,13 +1808,11 @@ Partial Public Class DSVideoGraph
                 Dim propBagCur As IPropertyBag = Nothing
                 Dim propertyBagGuid As Guid = GetType(IPropertyBag).GUID
                 Dim valName As Object
-                Dim valPath As String
                 mArray(0).BindToStorage(Nothing, Nothing, propertyBagGuid, objCur)
 
                 propBagCur = CType(objCur, IPropertyBag)
                 If Not propBagCur Is Nothing Then
                     valName = ""
-                    valPath = ""
 
                     hr = propBagCur.Read("FriendlyName", valName, Nothing)
                     If (hr <> 0) Then
@@ -2056,13 +2042,13 @@ Partial Public Class DSVideoGraph
             RendererIQualProp = Nothing
         End If
 
-        If Not (RendererDirectDraw Is Nothing) Then
-            Marshal.ReleaseComObject(RendererDirectDraw)
-            RendererDirectDraw = Nothing
+        If Not (RendererVMR9 Is Nothing) Then
+            Marshal.ReleaseComObject(RendererVMR9)
+            RendererVMR9 = Nothing
         End If
-        If Not (RendererIQualProDirectDraw Is Nothing) Then
-            Marshal.ReleaseComObject(RendererIQualProDirectDraw)
-            RendererIQualProDirectDraw = Nothing
+        If Not (RendererIQualPropVMR9 Is Nothing) Then
+            Marshal.ReleaseComObject(RendererIQualPropVMR9)
+            RendererIQualPropVMR9 = Nothing
         End If
         If Not SyriliaAnalyzer Is Nothing Then
             Marshal.ReleaseComObject(SyriliaAnalyzer)
