@@ -3,7 +3,7 @@ Imports ZenbeTra
 Imports ZenbeTra.GENIE1080P
 
 ''' <summary>
-''' Z1-Z8 of JOBS.md: ZenbeTra's main form against the stand-in board and DirectShow.
+''' ZenbeTra's main form against the stand-in board and DirectShow, one test a job.
 ''' </summary>
 Public Class CaptureJobs
 
@@ -62,7 +62,7 @@ Public Class CaptureJobs
     End Function
 #End Region
 
-    <Fact> Public Sub Z1_StartListsDevicesFormatsRatesAndAudio()
+    <Fact> Public Sub StartListsDevicesFormatsRatesAndAudio()
         OnUi(Sub()
                  Dim Form As FrmMain = Open()
                  Dim Version As Version = Reflection.Assembly.GetEntryAssembly().GetName().Version
@@ -77,7 +77,7 @@ Public Class CaptureJobs
              End Sub)
     End Sub
 
-    <Fact> Public Sub Z2_FormatRefillsRatesAndARateInRangeIsTaken()
+    <Fact> Public Sub FormatRefillsRatesAndARateInRangeIsTaken()
         OnUi(Sub()
                  Dim Form As FrmMain = Open()
                  Form.cbxCaps.SelectedIndex = 1
@@ -102,7 +102,7 @@ Public Class CaptureJobs
              End Sub)
     End Sub
 
-    <Fact> Public Sub Z3_PlayShowsLiveVideoAndSwitchesTheButtons()
+    <Fact> Public Sub PlayShowsLiveVideoAndSwitchesTheButtons()
         OnUi(Sub()
                  Dim Shown As Form1 = Global.ZenbeTra.My.MyProject.Forms.Form1
                  Dim Form As FrmMain = Playing()
@@ -117,7 +117,7 @@ Public Class CaptureJobs
              End Sub)
     End Sub
 
-    <Fact> Public Sub Z4_StopEndsThePreview()
+    <Fact> Public Sub StopEndsThePreview()
         OnUi(Sub()
                  Dim Form As FrmMain = Playing()
                  Form.btnStop.PerformClick()
@@ -130,7 +130,7 @@ Public Class CaptureJobs
              End Sub)
     End Sub
 
-    <Fact> Public Sub Z5_RendererStatisticsOrError()
+    <Fact> Public Sub RendererStatisticsOrError()
         OnUi(Sub()
                  Dim Form As FrmMain = Playing()
                  Fire(Form, "Timer3_Tick1")
@@ -148,7 +148,7 @@ Public Class CaptureJobs
              End Sub)
     End Sub
 
-    <Fact> Public Sub Z6_AnalyzerMeasuresTheStreamAndCheckingStopsIt()
+    <Fact> Public Sub AnalyzerMeasuresTheStreamAndCheckingStopsIt()
         OnUi(Sub()
                  Dim Form As FrmMain = Playing(True)
                  Fire(Form, "Timer3_Tick1")
@@ -161,7 +161,7 @@ Public Class CaptureJobs
              End Sub)
     End Sub
 
-    <Fact> Public Sub Z7_RefreshReadsDevicesAndFormatsAgain()
+    <Fact> Public Sub RefreshReadsDevicesAndFormatsAgain()
         OnUi(Sub()
                  Dim Form As FrmMain = Open()
                  SetBoard("format=UYVY 1280x720 10-30")
@@ -180,7 +180,7 @@ Public Class CaptureJobs
              End Sub)
     End Sub
 
-    <Fact> Public Sub Z8_AudioPlaysAndStops()
+    <Fact> Public Sub AudioPlaysAndStops()
         OnUi(Sub()
                  Dim Form As FrmMain = Open()
                  Form.btnPlayAudio.PerformClick()

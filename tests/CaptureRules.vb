@@ -2,8 +2,9 @@ Imports DirectShowLib
 Imports ZenbeTra.GENIE1080P
 
 ''' <summary>
-''' The rules that Z1, Z2 and Z6 rest on: the capability records, the frame-rate list and its range
-''' check, the rates taken from the device's frame intervals and the analyzer's -1 rule.
+''' The rules that the start, the format choice and the analyzer rest on: the capability records,
+''' the frame-rate list and its range check, the rates taken from the device's frame intervals and
+''' the analyzer's -1 rule.
 ''' </summary>
 Public Class CaptureRules
 

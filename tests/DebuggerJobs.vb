@@ -1,7 +1,7 @@
 Imports USB3Debugger
 
 ''' <summary>
-''' U1-U10 of JOBS.md: USB3Debugger's main form against the stand-in board.
+''' USB3Debugger's main form against the stand-in board, one test a job.
 ''' </summary>
 Public Class DebuggerJobs
 
@@ -35,7 +35,7 @@ Public Class DebuggerJobs
     End Function
 #End Region
 
-    <Fact> Public Sub U1_StartShowsTitleBannerAndDeviceState()
+    <Fact> Public Sub StartShowsTitleBannerAndDeviceState()
         OnUi(Sub()
                  Dim Form As FrmMain = Open()
                  ' My.Application.Info describes the entry assembly: USB3Debugger when run, the runner here.
@@ -62,7 +62,7 @@ Public Class DebuggerJobs
              End Sub)
     End Sub
 
-    <Fact> Public Sub U2_ConnectFindsTheBoardOrSaysNotFound()
+    <Fact> Public Sub ConnectFindsTheBoardOrSaysNotFound()
         OnUi(Sub()
                  SetBoard("present=0")
                  Dim Form As FrmMain = Open()
@@ -89,7 +89,7 @@ Public Class DebuggerJobs
              End Sub)
     End Sub
 
-    <Fact> Public Sub U3_DisconnectDisablesTheCommands()
+    <Fact> Public Sub DisconnectDisablesTheCommands()
         OnUi(Sub()
                  Dim Form As FrmMain = Connected()
                  Form.btnDisconnect.PerformClick()
@@ -98,7 +98,7 @@ Public Class DebuggerJobs
              End Sub)
     End Sub
 
-    <Fact> Public Sub U4_TxWritesTheHexBytesAndRefusesOtherText()
+    <Fact> Public Sub TxWritesTheHexBytesAndRefusesOtherText()
         OnUi(Sub()
                  Dim Form As FrmMain = Connected()
                  Form.txtSendBytes.Text = "01 09 01 00 ab"
@@ -114,7 +114,7 @@ Public Class DebuggerJobs
              End Sub)
     End Sub
 
-    <Fact> Public Sub U5_RxReadsTheBoardsAnswer()
+    <Fact> Public Sub RxReadsTheBoardsAnswer()
         OnUi(Sub()
                  Dim Form As FrmMain = Connected()
                  Form.txtSendBytes.Text = "07 09 01 00"
@@ -126,7 +126,7 @@ Public Class DebuggerJobs
              End Sub)
     End Sub
 
-    <Fact> Public Sub U6_GetReadsARegisterAsTwoHexDigits()
+    <Fact> Public Sub GetReadsARegisterAsTwoHexDigits()
         OnUi(Sub()
                  Dim Form As FrmMain = Connected()
                  Form.txtFX3Register.Text = "1"
@@ -143,7 +143,7 @@ Public Class DebuggerJobs
              End Sub)
     End Sub
 
-    <Fact> Public Sub U7_SetWritesARegisterOrNamesTheRefusal()
+    <Fact> Public Sub SetWritesARegisterOrNamesTheRefusal()
         OnUi(Sub()
                  Dim Form As FrmMain = Connected()
                  Form.txtFX3Register.Text = "02"
@@ -162,7 +162,7 @@ Public Class DebuggerJobs
              End Sub)
     End Sub
 
-    <Fact> Public Sub U8_ResetRebootsAndFindsTheBoardAgain()
+    <Fact> Public Sub ResetRebootsAndFindsTheBoardAgain()
         OnUi(Sub()
                  Dim Form As FrmMain = Connected()
                  Form.btnReset.PerformClick()
@@ -173,7 +173,7 @@ Public Class DebuggerJobs
              End Sub)
     End Sub
 
-    <Fact> Public Sub U8_ResetOfABoardThatStaysAwayFails()
+    <Fact> Public Sub ResetOfABoardThatStaysAwayFails()
         OnUi(Sub()
                  Dim Form As FrmMain = Connected()
                  SetBoard("present=0")
@@ -183,7 +183,7 @@ Public Class DebuggerJobs
              End Sub)
     End Sub
 
-    <Fact> Public Sub U9_StatusPanelShowsTheBoard()
+    <Fact> Public Sub StatusPanelShowsTheBoard()
         OnUi(Sub()
                  Dim Form As FrmMain = Connected()
                  Fire(Form, "Timer2_Tick")
@@ -194,7 +194,7 @@ Public Class DebuggerJobs
              End Sub)
     End Sub
 
-    <Fact> Public Sub U10_UnplugAndPlugAreLogged()
+    <Fact> Public Sub UnplugAndPlugAreLogged()
         OnUi(Sub()
                  Dim Form As FrmMain = Connected()
                  SetBoard("present=0")

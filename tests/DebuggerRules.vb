@@ -2,8 +2,8 @@ Imports USB3Debugger
 Imports Code = USB3Debugger.HIDCommand.ErrorCode
 
 ''' <summary>
-''' The rules that U6, U7 and U9 rest on: HIDCommand's protocol, the register text check and the
-''' status panel's register-to-label rules.
+''' The rules that the register reads and writes and the status panel rest on: HIDCommand's
+''' protocol, the register text check and the status panel's register-to-label rules.
 ''' </summary>
 Public Class DebuggerRules
 
