@@ -19,7 +19,7 @@ Imports System.Globalization
 Imports VBLibraries.SYRILIAInterfaceModule
 Imports ZenbeTra.GENIE1080P
 Imports ZenbeTra.DirectShow
-Imports ZenbeTra.DirectShow.DirectShowLib
+Imports DirectShowLib
 
 
 Friend Class FrmMain
