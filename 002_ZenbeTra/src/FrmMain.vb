@@ -64,9 +64,9 @@ Friend Class FrmMain
     Dim US3VendorIdCypress As String = "04B4"
     Dim US3ProductIdCypress As String = "00FA"
     Dim US3VendorIdSyrilia As String = "2997"
-    Dim US3ProductIDextera As String = "0001"
-    Dim US3ProductIDalmevel As String = "0002"
-    Dim US3ProductIDextera4K As String = "0004"
+    Dim US3ProductIdDextera As String = "0001"
+    Dim US3ProductIdDalmevel As String = "0002"
+    Dim US3ProductIdDextera4K As String = "0004"
     ''' <summary>
     ''' The IDs are stored as hex text and parsed once; "04B4" becomes 1204. These values are
     ''' compared with the VID/PID read from each device.
@@ -74,9 +74,9 @@ Friend Class FrmMain
     Private VendorIDCypress As Integer = Integer.Parse(US3VendorIdCypress, NumberStyles.AllowHexSpecifier)
     Private ProductIDCypress As Integer = Integer.Parse(US3ProductIdCypress, NumberStyles.AllowHexSpecifier)
     Private VendorIDNIGENI As Integer = Integer.Parse(US3VendorIdSyrilia, NumberStyles.AllowHexSpecifier)
-    Private ProductIDDextera As Integer = Integer.Parse(US3ProductIDextera, NumberStyles.AllowHexSpecifier)
-    Private ProductIDDalmevel As Integer = Integer.Parse(US3ProductIDalmevel, NumberStyles.AllowHexSpecifier)
-    Private ProductIDDextera4K As Integer = Integer.Parse(US3ProductIDextera4K, NumberStyles.AllowHexSpecifier)
+    Private ProductIDDextera As Integer = Integer.Parse(US3ProductIdDextera, NumberStyles.AllowHexSpecifier)
+    Private ProductIDDalmevel As Integer = Integer.Parse(US3ProductIdDalmevel, NumberStyles.AllowHexSpecifier)
+    Private ProductIDDextera4K As Integer = Integer.Parse(US3ProductIdDextera4K, NumberStyles.AllowHexSpecifier)
     Private EnableDebugConsoleWrite As Boolean = True
     Private DeviceIsDetected As Boolean = False
     Public Sub New()
@@ -525,7 +525,7 @@ Friend Class FrmMain
     ''' <summary>
     ''' Maps each HDMI receiver map to its address byte. Any other value throws.
     ''' </summary>
-    Public Function GetHMDIRxMapAddress(ByVal map As HIDCommand.HDMIRxMap) As Byte
+    Public Function GetHDMIRxMapAddress(ByVal map As HIDCommand.HDMIRxMap) As Byte
 
         Select Case (map)
             Case HIDCommand.HDMIRxMap.IO
